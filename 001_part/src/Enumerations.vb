@@ -145,3 +145,11 @@ Public Enum HashMethod
     MD5 = 0
     SHA1 = 1
 End Enum
+
+Public Enum QlikSense
+    None = 0
+End Enum
+
+Public Enum BusinessCode
+    Other = 0
+End Enum

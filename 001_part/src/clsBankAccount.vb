@@ -132,9 +132,9 @@ Public Class clsBankAccount
 
             If .EOF Then Exit Sub
 
-            mBSBNumber = .Field("BSBNumber")
-            mAccountNumber = .Field("AccountNumber")
-            mAccountName = .Field("AccountName")
+            mBSBNumber = .StringField("BSBNumber")
+            mAccountNumber = .StringField("AccountNumber")
+            mAccountName = .StringField("AccountName")
 
         End With
 
@@ -175,9 +175,9 @@ Public Class clsBankAccount
                     .IntegerField("ClientID") = mBankAccountID
                 End If
 
-                .Field("BSBNumber") = mBSBNumber
-                .Field("AccountNumber") = mAccountNumber
-                .Field("AccountName") = mAccountName
+                .StringField("BSBNumber") = mBSBNumber
+                .StringField("AccountNumber") = mAccountNumber
+                .StringField("AccountName") = mAccountName
 
                 .Update()
 

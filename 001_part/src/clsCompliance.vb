@@ -62,7 +62,7 @@ Public Class clsCompliance
             mParentID = .IntegerField(mMode.ParentField)
 
             mComplianceDate = .DateField(mMode.DateField)
-            mVersion = .Field("Version")
+            mVersion = .StringField("Version")
 
         End With
 
@@ -161,7 +161,7 @@ Public Class clsCompliance
                 .IntegerField(mMode.ParentField) = mParentID
                 .NullableDateField(mMode.DateField) = mComplianceDate
 
-                .Field("Version") = mVersion
+                .StringField("Version") = mVersion
                 .Update()
             End With
         End Using

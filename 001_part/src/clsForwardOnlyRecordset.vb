@@ -80,7 +80,7 @@ Public NotInheritable Class clsForwardOnlyRecordset
     End Function
 
     Public Function Columns() As IEnumerable(Of clsRecordsetColumn)
-        Return From dc As DataColumn In mDataTable.Columns
+        Return From dc As DataColumn In mDataTable.Columns.Cast(Of DataColumn)()
                Select New clsRecordsetColumn(dc)
     End Function
 

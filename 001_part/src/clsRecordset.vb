@@ -268,7 +268,7 @@ Public NotInheritable Class clsRecordset
         End Get
     End Property
 
-    Default ReadOnly Property Row(index As Int32) As clsRecordsetRow
+    ReadOnly Property Row(index As Int32) As clsRecordsetRow
         Get
             ' Each call wraps the row in a new object and does not move the cursor.
             Return New clsRecordsetRow(mRows(index))
@@ -294,7 +294,7 @@ Public NotInheritable Class clsRecordset
     End Function
 
     Public Function Columns() As IEnumerable(Of clsRecordsetColumn)
-        Return From dc As DataColumn In mDataTable.Columns
+        Return From dc As DataColumn In mDataTable.Columns.Cast(Of DataColumn)()
                Select New clsRecordsetColumn(dc)
     End Function
 

@@ -54,7 +54,7 @@ Public Class clsRisk
             mSectionID = .IntegerField("SectionID")
             mUnderwriterID = .IntegerField("UnderwriterID")
 
-            mPolicyNumber = .Field("PolicyNumber")
+            mPolicyNumber = .StringField("PolicyNumber")
 
         End With
 

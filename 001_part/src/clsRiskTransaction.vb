@@ -38,7 +38,7 @@ Public Class clsRiskTransaction
             mInvoiceID = .IntegerField("InvoiceID")
             mRiskID = .IntegerField("RiskID")
             mClientBalance = .CurrencyField("ClientBalance")
-            mInvoiceReference = .Field("InvoiceReference")
+            mInvoiceReference = .StringField("InvoiceReference")
         End With
     End Sub
 

@@ -200,8 +200,8 @@ Public Class clsSmartOfficeClient
             Get
                 Dim lintComplianceType = mXml.SelectText(ForwardSlash(ClientPath) & "ComplianceType", "")
                 ' CType from a string to an enum converts the numeric text. A blank value gives
-                ' Compliance.None.
-                Return If(String.IsNullOrEmpty(lintComplianceType), Compliance.None, CType(lintComplianceType, Compliance))
+                ' Compliance.Unknown.
+                Return If(String.IsNullOrEmpty(lintComplianceType), Compliance.Unknown, CType(lintComplianceType, Compliance))
             End Get
         End Property
 
@@ -220,7 +220,7 @@ Public Class clsSmartOfficeClient
         Public Overrides ReadOnly Property ASICType As ASIC
             Get
                 Dim lintASICType = mXml.SelectText(ForwardSlash(ClientPath) & "ASICType", "")
-                Return If(String.IsNullOrEmpty(lintASICType), ASIC.None, CType(lintASICType, ASIC))
+                Return If(String.IsNullOrEmpty(lintASICType), ASIC.NotApplicable, CType(lintASICType, ASIC))
             End Get
         End Property
 
@@ -741,7 +741,7 @@ Public Class clsSmartOfficeClient
                                 ' contacts. If it does not, the lookup yields Nothing and a "does
                                 ' not exists" entry is returned instead of saving.
                                 If clientContact.ContactID > 0 Then
-                                    objClientContact = objClient.Contacts.Item(clientContact.ContactID)
+                                    objClientContact = objClient.Contacts.ItemByID(clientContact.ContactID)
                                     lblnAdded = False
                                 Else
                                     ' A contact without an ID is created with a new ID and saved

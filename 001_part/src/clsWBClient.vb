@@ -35,24 +35,24 @@ Public Class clsWBClient
             mAssociateID = rec.IntegerField("SubInterID")
             mAccountManagerID = rec.IntegerField("AccountManagerID")
             mClientGroupID = rec.IntegerField("ClientGroupID")
-            mCode = rec.Field("Code")
-            mName = rec.Field("Name")
-            mPostalAddress.Address1 = rec.Field("Address1")
-            mPostalAddress.Address2 = rec.Field("Address2")
-            mPostalAddress.City = rec.Field("City")
-            mPostalAddress.State = rec.Field("State")
-            mPostalAddress.Postcode = rec.Field("PostCode")
-            mStreetAddress.Address1 = rec.Field("AltAddress1")
-            mStreetAddress.Address2 = rec.Field("AltAddress2")
-            mStreetAddress.City = rec.Field("AltCity")
-            mStreetAddress.State = rec.Field("AltState")
-            mStreetAddress.Postcode = rec.Field("AltPostCode")
-            mTelephone = rec.Field("Telephone")
-            mFax = rec.Field("Fax")
-            mEmail = rec.Field("Email")
-            mWebAddress = rec.Field("WebAddress")
-            mTradingName = rec.Field("RegisteredName")
-            mABN = rec.Field("ABN")
+            mCode = rec.StringField("Code")
+            mName = rec.StringField("Name")
+            mPostalAddress.Address1 = rec.StringField("Address1")
+            mPostalAddress.Address2 = rec.StringField("Address2")
+            mPostalAddress.City = rec.StringField("City")
+            mPostalAddress.State = rec.StringField("State")
+            mPostalAddress.Postcode = rec.StringField("PostCode")
+            mStreetAddress.Address1 = rec.StringField("AltAddress1")
+            mStreetAddress.Address2 = rec.StringField("AltAddress2")
+            mStreetAddress.City = rec.StringField("AltCity")
+            mStreetAddress.State = rec.StringField("AltState")
+            mStreetAddress.Postcode = rec.StringField("AltPostCode")
+            mTelephone = rec.StringField("Telephone")
+            mFax = rec.StringField("Fax")
+            mEmail = rec.StringField("Email")
+            mWebAddress = rec.StringField("WebAddress")
+            mTradingName = rec.StringField("RegisteredName")
+            mABN = rec.StringField("ABN")
             mCrossRefClientID = rec.IntegerField("CrossRefClientID")
             mActivity = rec.IntegerField("Activity")
             mArchivable = rec.BooleanField("Archivable")
@@ -63,13 +63,13 @@ Public Class clsWBClient
             mAsicType = rec.IntegerField("ASICType")
 
             mContactByTelephone = rec.BooleanField("ContactByTelephone")
-            mTelephoneContact = rec.Field("TelephoneContact")
+            mTelephoneContact = rec.StringField("TelephoneContact")
             mContactByMail = rec.BooleanField("ContactByMail")
-            mMailContact = rec.Field("MailContact")
+            mMailContact = rec.StringField("MailContact")
             mContactByEmail = rec.BooleanField("ContactByEmail")
-            mEmailContact = rec.Field("EmailContact")
+            mEmailContact = rec.StringField("EmailContact")
             mContactBySms = rec.BooleanField("ContactBySMS")
-            mSmsContact = rec.Field("ContactSMS")
+            mSmsContact = rec.StringField("ContactSMS")
             mElectronicDeliveryDate = rec.NullableDateField("ElectronicDeliveryDate")
             mExternalClientID = rec.IntegerField("ExternalClientID")
             mPrimaryContactID = rec.NullableIntegerField("PrimaryContactID")
@@ -688,8 +688,8 @@ Public Class clsWBClient
                     .IntegerField("UserID") = GetUserIDFromCode(mModifiedBy)
                     .DateField("TimeLoaded") = Now()
                     .IntegerField("TypeID") = typeID
-                    .Field("TableName") = table
-                    .Field("FieldName") = field
+                    .StringField("TableName") = table
+                    .StringField("FieldName") = field
                     .IntegerField("ParentID") = parentID
                     .Update()
 
@@ -722,52 +722,52 @@ Public Class clsWBClient
                 .IntegerField("SubInterID") = mAssociateID
                 .IntegerField("AccountManagerID") = mAccountManagerID
                 .IntegerField("ClientGroupID") = mClientGroupID
-                .Field("Code") = mCode
-                .Field("Name") = mName
-                .Field("Address1") = mPostalAddress.Address1
-                .Field("Address2") = mPostalAddress.Address2
-                .Field("City") = mPostalAddress.City
-                .Field("State") = mPostalAddress.State
-                .Field("Postcode") = mPostalAddress.Postcode
+                .StringField("Code") = mCode
+                .StringField("Name") = mName
+                .StringField("Address1") = mPostalAddress.Address1
+                .StringField("Address2") = mPostalAddress.Address2
+                .StringField("City") = mPostalAddress.City
+                .StringField("State") = mPostalAddress.State
+                .StringField("Postcode") = mPostalAddress.Postcode
                 ' Country and AltCountry are written here but are not read back by the
                 ' constructor.
-                .Field("Country") = mPostalAddress.Country
-                .Field("AltAddress1") = mStreetAddress.Address1
-                .Field("AltAddress2") = mStreetAddress.Address2
-                .Field("AltCity") = mStreetAddress.City
-                .Field("AltState") = mStreetAddress.State
-                .Field("AltPostcode") = mStreetAddress.Postcode
-                .Field("AltCountry") = mStreetAddress.Country
-                .Field("Telephone") = mTelephone
-                .Field("Fax") = mFax
-                .Field("Email") = mEmail
-                .Field("RegisteredName") = mTradingName
-                .Field("ABN") = mABN
+                .StringField("Country") = mPostalAddress.Country
+                .StringField("AltAddress1") = mStreetAddress.Address1
+                .StringField("AltAddress2") = mStreetAddress.Address2
+                .StringField("AltCity") = mStreetAddress.City
+                .StringField("AltState") = mStreetAddress.State
+                .StringField("AltPostcode") = mStreetAddress.Postcode
+                .StringField("AltCountry") = mStreetAddress.Country
+                .StringField("Telephone") = mTelephone
+                .StringField("Fax") = mFax
+                .StringField("Email") = mEmail
+                .StringField("RegisteredName") = mTradingName
+                .StringField("ABN") = mABN
                 .BooleanField("Marketing") = mMarketing
-                .Field("WebAddress") = mWebAddress
+                .StringField("WebAddress") = mWebAddress
                 .IntegerField("Activity") = mActivity
                 .IntegerField("CrossRefClientID") = mCrossRefClientID
                 .IntegerField("BusinessCodeID") = mBusinessCodeID
                 .IntegerField("FSRAType") = mComplianceType
                 .BooleanField("ContactByTelephone") = mContactByTelephone
-                .Field("TelephoneContact") = mTelephoneContact
+                .StringField("TelephoneContact") = mTelephoneContact
                 .BooleanField("ContactByMail") = mContactByMail
-                .Field("MailContact") = mMailContact
+                .StringField("MailContact") = mMailContact
                 .BooleanField("ContactByEmail") = mContactByEmail
-                .Field("EmailContact") = mEmailContact
+                .StringField("EmailContact") = mEmailContact
                 ' Fax contact preference is always cleared. Fax as a contact channel is not kept
                 ' by this class.
                 .IntegerField("ContactByFax") = 0
-                .Field("FaxContact") = ""
+                .StringField("FaxContact") = ""
                 .BooleanField("ContactBySMS") = mContactBySms
-                .Field("ContactSMS") = mSmsContact
+                .StringField("ContactSMS") = mSmsContact
                 .NullableDateField("LOADate") = mLOADate
                 .NullableDateField("LOEDate") = mLOEDate
                 .BooleanField("Archivable") = mArchivable
                 .IntegerField("ASICType") = mAsicType
                 .NullableDateField("ElectronicDeliveryDate") = mElectronicDeliveryDate
                 .IntegerField("ExternalClientID") = mExternalClientID
-                .Field("Username") = mModifiedBy
+                .StringField("Username") = mModifiedBy
                 ' Today holds the date without a time, so several saves on one day give the same
                 ' LastModified.
                 .DateField("LastModified") = Today
@@ -775,10 +775,10 @@ Public Class clsWBClient
                 ' update never resets the stored cash balance.
                 If mIsNew Then
                     .CurrencyField("UnallocatedCash") = 0
-                    .Field("Creator") = "SmartOffice"
+                    .StringField("Creator") = "SmartOffice"
                     .DateField("CreatedDate") = Today
-                    .Field("NabEftAccount") = ""
-                    .Field("ClientReference") = ""
+                    .StringField("NabEftAccount") = ""
+                    .StringField("ClientReference") = ""
                     .DecimalField("ImputedTaxCredit") = 0
                     .BooleanField("CopyToAltAddress") = False
                     .BooleanField("IsPayGstToLloyds") = False

@@ -101,7 +101,7 @@ Public Class clsWBSmartOfficeClientContact
         End If
         .IntegerField("ID") = mSmartOfficeContactID
         .IntegerField("ClientContactID") = mClientContactID
-        .Field("SmartOfficeContactRef") = mSmartOfficeContactReference
+        .StringField("SmartOfficeContactRef") = mSmartOfficeContactReference
         .Update()
       End With
     End Using

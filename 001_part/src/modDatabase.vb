@@ -48,7 +48,7 @@ Public Module modDatabase
 
             rsDb = OpenReadOnly("SELECT OptionValue FROM SystemOption WHERE OptionName = 'LEDGERNUMBER'")
 
-            idDb = TextToInteger(rsDb.Fields("OptionValue").Value)
+            idDb = TextToInteger(rsDb.StringField("OptionValue"))
 
             Return idDb.ToString("00")
         End Get
@@ -153,15 +153,15 @@ Public Module modDatabase
 
         Using rsSequenceString As clsRecordset = OpenReadWrite("SELECT * FROM SequenceString WHERE SequenceStringID = " & CType(sequenceID, Integer))
             With rsSequenceString
-                If (.Fields("CurrentValue").Value = .Fields("MaxValue").Value) Then
+                If (.StringField("CurrentValue") = .StringField("MaxValue")) Then
                     bMaxReached = True
                 Else
-                    sCurrValue = .Fields("CurrentValue").Value
+                    sCurrValue = .StringField("CurrentValue")
                     sResult = modCommon.Sequence(sCurrValue, bMaxReached)
                 End If
 
-                If bMaxReached Then sResult = .Fields("MinValue").Value
-                .Fields("CurrentValue").Value = sResult
+                If bMaxReached Then sResult = .StringField("MinValue")
+                .StringField("CurrentValue") = sResult
                 .Update()
             End With
 

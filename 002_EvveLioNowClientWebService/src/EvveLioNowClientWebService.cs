@@ -1,7 +1,7 @@
 namespace EvveLioNowClientWebService
 {
-    using EvveLioNowClientWebService.BusinessLayer;
-    using EvveLioNowClientWebService.EntityLayer;
+    using global::EvveLioNowClientWebService.BusinessLayer;
+    using global::EvveLioNowClientWebService.EntityLayer;
     using System;
     using System.ComponentModel;
     using System.Data;

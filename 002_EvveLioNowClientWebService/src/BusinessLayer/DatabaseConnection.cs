@@ -6,7 +6,7 @@ namespace EvveLioNowClientWebService.BusinessLayer
     using System.IO;
     using System.Reflection;
     using System.Text;
-    using EvveLioNowClientWebService.EntityLayer;
+    using global::EvveLioNowClientWebService.EntityLayer;
 
     public class DatabaseConnection
     {
