@@ -28,12 +28,15 @@ Public Module TestLedger
             Execute(name, sql)
         Next
 
-        Dim data As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data")
-        Directory.CreateDirectory(data)
-        For Each dsn As String In Directory.GetFiles(data, "*.dsn")
-            File.Delete(dsn)
+        ' The VB service looks in GetLedgersFolder, the C# one in BaseDirectory\Data: the same folder
+        ' under ASP.NET, whose BaseDirectory ends in a separator, but not under the test host.
+        For Each data As String In {GetLedgersFolder(), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data")}
+            Directory.CreateDirectory(data)
+            For Each dsn As String In Directory.GetFiles(data, "*.dsn")
+                File.Delete(dsn)
+            Next
+            File.WriteAllText(Path.Combine(data, "01Test.dsn"), String.Join(vbCrLf, "[ODBC]", "DRIVER=SQL Server", "SERVER=" & Server, "Database=" & name, "UID=test", "PWD=test", ""))
         Next
-        File.WriteAllText(Path.Combine(data, "01Test.dsn"), String.Join(vbCrLf, "[ODBC]", "DRIVER=SQL Server", "SERVER=" & Server, "Database=" & name, "UID=test", "PWD=test", ""))
         Return name
     End Function
 
