@@ -28,8 +28,8 @@ Public Class clsRiskTransaction
     Private mPremium As clsPremium = New clsPremium()
 
     ''' <summary>
-    ''' A Nothing recordset leaves every field at its default. Premium is never read from the
-    ''' recordset, so it starts as an empty clsPremium.
+    ''' A Nothing recordset leaves every field at its default. Each Premium member is read from the
+    ''' RiskTran column of the same name.
     ''' </summary>
     Public Sub New(rec As clsRecordset)
         If rec Is Nothing Then Return
@@ -39,6 +39,9 @@ Public Class clsRiskTransaction
             mRiskID = .IntegerField("RiskID")
             mClientBalance = .CurrencyField("ClientBalance")
             mInvoiceReference = .StringField("InvoiceReference")
+            For Each member In GetType(clsPremium).GetProperties().Where(Function(p) p.CanWrite)
+                member.SetValue(mPremium, .CurrencyField(member.Name))
+            Next
         End With
     End Sub
 

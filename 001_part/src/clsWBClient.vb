@@ -333,11 +333,11 @@ Public Class clsWBClient
     End Property
 
     ''' <summary>
-    ''' Contacts is evaluated before the argument, so mContacts already exists when PrimaryID is
-    ''' read. The result is Nothing when no contact has that ID.
+    ''' Contacts is evaluated first, so mContacts already exists when PrimaryID is read. The result
+    ''' is Nothing when there is no primary or no contact has that ID.
     ''' </summary>
     Public Function GetPrimaryContact() As clsContact
-        Return Contacts.ItemByID(mContacts.PrimaryID)
+        Return If(Contacts.PrimaryID.HasValue, mContacts.ItemByID(mContacts.PrimaryID.Value), Nothing)
     End Function
 
 #End Region
@@ -593,7 +593,11 @@ Public Class clsWBClient
     Private mContacts As clsContacts
     Public ReadOnly Property Contacts As clsContacts
         Get
-            If mContacts Is Nothing Then mContacts = New clsContacts(mClientID)
+            If mContacts Is Nothing Then
+                mContacts = New clsContacts(mClientID)
+                ' The stored primary contact, where there is one, replaces the first in order.
+                If mPrimaryContactID.HasValue Then mContacts.PrimaryID = mPrimaryContactID
+            End If
             Return mContacts
         End Get
     End Property
