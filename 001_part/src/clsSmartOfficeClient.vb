@@ -540,6 +540,8 @@ Public Class clsSmartOfficeClient
         For Each client In Clients
 
             Dim objClientContact As clsContact
+            ' Each client's Message reports only its own contacts.
+            xmlResponseMessageBodyOther = Nothing
 
             Dim objClient As New clsWBClient(client.ClientID)
             Dim lblnError = False

@@ -368,7 +368,7 @@ Public Module modCommon
     ''' "az9" becomes "ba0", and "Z9" wraps to "A0". Digits, upper-case and lower-case letters each
     ''' roll within their own range.
     ''' </summary>
-    Public Function Sequence(ByVal inputSeq As String, ByVal isOverflow As Boolean) As String
+    Public Function Sequence(ByVal inputSeq As String, ByRef isOverflow As Boolean) As String
 
         Dim strSequence As String
         Dim lenValue As Integer

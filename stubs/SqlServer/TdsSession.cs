@@ -26,6 +26,7 @@ public sealed class TdsSession
     public TdsSession(TcpClient client, Databases databases)
     {
         mClient = client;
+        mClient.NoDelay = true;
         mStream = client.GetStream();
         mDatabases = databases;
     }
