@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts one web service on this machine: ./start.sh EvveLioWebService | EvveLioNowClientWebService
 # It builds the projects, lays out the site under $RUN_DIR, starts the SQL Server stand-in (with
-# a 01Demo ledger made from 001_part/sql/Ledger.sql when there is none yet), then
+# a 01Demo ledger made from 001_part/sql/Ledger.sql and Demo.sql when there is none yet), then
 # mono-fastcgi-server4 behind nginx on 127.0.0.1:$EVVELIO_PORT or $EVVELIONOW_PORT.
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -23,7 +23,7 @@ stub="dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll"
 
 # The stand-in, unless one already answers on its port.
 if ! (exec 3<>"/dev/tcp/127.0.0.1/$SQLSTUB_PORT") 2>/dev/null; then
-  [ -f "$SQLSTUB_DATA/01Demo.db" ] || $stub --create 01Demo 001_part/sql/Ledger.sql
+  [ -f "$SQLSTUB_DATA/01Demo.db" ] || $stub --create 01Demo 001_part/sql/Ledger.sql 001_part/sql/Demo.sql
   nohup $stub > "$run/sqlserver.log" 2>&1 &
   for _ in $(seq 50); do (exec 3<>"/dev/tcp/127.0.0.1/$SQLSTUB_PORT") 2>/dev/null && break; sleep 0.2; done
 fi
