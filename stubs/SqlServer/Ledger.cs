@@ -112,7 +112,6 @@ public sealed class Databases
     public void Drop(string name)
     {
         if (IsMaster(name) || !Exists(name)) throw new SqlError(3701, $"Cannot drop the database '{name}', because it does not exist or you do not have permission.");
-        SqliteConnection.ClearAllPools();
         File.Delete(PathOf(name));
     }
 

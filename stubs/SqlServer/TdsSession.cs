@@ -38,7 +38,6 @@ public sealed class TdsSession
             while (ReadMessage(out byte type, out byte[] message))
             {
                 var output = new Tokens();
-                if (Environment.GetEnvironmentVariable("SQLSTUB_TRACE") != null) Console.Error.WriteLine($"<- {type:X2} {message.Length} bytes");
                 switch (type)
                 {
                     case 0x12: Prelogin(output); break;
@@ -243,7 +242,6 @@ public sealed class TdsSession
 
     void Statement(string statement, IDictionary<string, object> parameters, Tokens output, byte done)
     {
-        if (Environment.GetEnvironmentVariable("SQLSTUB_TRACE") != null) Console.Error.WriteLine($"   {statement}");
         bool isSelect = Regex.IsMatch(statement, @"^\(*\s*SELECT\b", I);
         if (mFormatOnly && !isSelect) { output.Done(0x01, 0, 0, done); return; }
         using SqliteDataReader reader = mLedger.Execute(statement, parameters);
