@@ -13,7 +13,6 @@ namespace SqlServerStandIn;
 public sealed class TdsSession
 {
     const RegexOptions I = RegexOptions.IgnoreCase;
-    static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 }; // Latin1_General_CI_AS
 
     readonly TcpClient mClient;
     readonly NetworkStream mStream;
@@ -140,7 +139,7 @@ public sealed class TdsSession
             return;
         }
         output.EnvChange(1, database, "master");
-        output.Byte(0xE3); output.UInt16(8); output.Byte(7); output.Byte(5); output.Bytes(Collation); output.Byte(0);
+        output.Byte(0xE3); output.UInt16(8); output.Byte(7); output.Byte(5); output.Bytes(Tokens.Collation); output.Byte(0);
         // LOGINACK: SQL interface, TDS 7.4, the server's name and version 11.0.
         const string name = "SQL Server stand-in";
         output.Byte(0xAD);

@@ -8,7 +8,9 @@ namespace SqlServerStandIn;
 
 public sealed class Tokens
 {
-    static readonly DateTime Epoch = new(1900, 1, 1);
+    /// <summary>The day that datetime values count from.</summary>
+    internal static readonly DateTime Epoch = new(1900, 1, 1);
+    internal static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 }; // Latin1_General_CI_AS
     readonly MemoryStream mData = new();
 
     public byte[] ToArray() => mData.ToArray();
@@ -106,7 +108,7 @@ public sealed class Tokens
             case Kind.Float: Byte(0x6D); Byte(8); break;
             case Kind.DateTime: Byte(0x6F); Byte(8); break;
             case Kind.VarBinary: Byte(0xA5); UInt16((ushort)t.Size); break;
-            default: Byte(0xE7); UInt16((ushort)(t.Size * 2)); Bytes(new byte[] { 0x09, 0x04, 0xD0, 0x00, 0x34 }); break;
+            default: Byte(0xE7); UInt16((ushort)(t.Size * 2)); Bytes(Collation); break;
         }
     }
 
@@ -180,7 +182,6 @@ public sealed class Tokens
 /// <summary>Reads an RPC request: names, lengths and typed parameter values.</summary>
 public sealed class TdsReader
 {
-    static readonly DateTime Epoch = new(1900, 1, 1);
     readonly byte[] mData;
     int mPosition;
 
@@ -269,6 +270,6 @@ public sealed class TdsReader
     decimal Money(int n) => n == 4 ? Int32() / 10000m : (((long)Int32() << 32) | (uint)Int32()) / 10000m;
 
     object DateTime(int n) => n == 4
-        ? Epoch.AddDays(UInt16()).AddMinutes(UInt16())
-        : Epoch.AddDays(Int32()).AddMilliseconds((uint)Int32() / 0.3);
+        ? Tokens.Epoch.AddDays(UInt16()).AddMinutes(UInt16())
+        : Tokens.Epoch.AddDays(Int32()).AddMilliseconds((uint)Int32() / 0.3);
 }
