@@ -305,28 +305,29 @@ Public Class EvveLioWebService
         If HasString(Text.ToLower, "sp_executesql") Then Return True
         If HasString(Text.ToUpper, "%EXECUTE") Then Return True
         If HasString(Text.ToUpper, "%EXEC") Then Return True
-        If Text.ToUpper.Contains("AUX") Then Return True
-        If Text.ToUpper.Contains("CLOCK$") Then Return True
-        If Text.ToUpper.Contains("COM1") Then Return True
-        If Text.ToUpper.Contains("COM2") Then Return True
-        If Text.ToUpper.Contains("COM3") Then Return True
-        If Text.ToUpper.Contains("COM4") Then Return True
-        If Text.ToUpper.Contains("COM5") Then Return True
-        If Text.ToUpper.Contains("COM6") Then Return True
-        If Text.ToUpper.Contains("COM7") Then Return True
-        If Text.ToUpper.Contains("COM8") Then Return True
-        If Text.ToUpper.Contains("CON") Then Return True
-        If Text.ToUpper.Contains("CONFIG$") Then Return True
-        If Text.ToUpper.Contains("LPT1") Then Return True
-        If Text.ToUpper.Contains("LPT2") Then Return True
-        If Text.ToUpper.Contains("LPT3") Then Return True
-        If Text.ToUpper.Contains("LPT4") Then Return True
-        If Text.ToUpper.Contains("LPT5") Then Return True
-        If Text.ToUpper.Contains("LPT6") Then Return True
-        If Text.ToUpper.Contains("LPT7") Then Return True
-        If Text.ToUpper.Contains("LPT8") Then Return True
-        If Text.ToUpper.Contains("NUL") Then Return True
-        If Text.ToUpper.Contains("PRN") Then Return True
+        ' A device name is rejected only as the whole value: names such as "Contoso" pass.
+        If Text.ToUpper = "AUX" Then Return True
+        If Text.ToUpper = "CLOCK$" Then Return True
+        If Text.ToUpper = "COM1" Then Return True
+        If Text.ToUpper = "COM2" Then Return True
+        If Text.ToUpper = "COM3" Then Return True
+        If Text.ToUpper = "COM4" Then Return True
+        If Text.ToUpper = "COM5" Then Return True
+        If Text.ToUpper = "COM6" Then Return True
+        If Text.ToUpper = "COM7" Then Return True
+        If Text.ToUpper = "COM8" Then Return True
+        If Text.ToUpper = "CON" Then Return True
+        If Text.ToUpper = "CONFIG$" Then Return True
+        If Text.ToUpper = "LPT1" Then Return True
+        If Text.ToUpper = "LPT2" Then Return True
+        If Text.ToUpper = "LPT3" Then Return True
+        If Text.ToUpper = "LPT4" Then Return True
+        If Text.ToUpper = "LPT5" Then Return True
+        If Text.ToUpper = "LPT6" Then Return True
+        If Text.ToUpper = "LPT7" Then Return True
+        If Text.ToUpper = "LPT8" Then Return True
+        If Text.ToUpper = "NUL" Then Return True
+        If Text.ToUpper = "PRN" Then Return True
 
         Return False
     End Function

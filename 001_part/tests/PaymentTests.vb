@@ -26,6 +26,8 @@ Public Class PaymentTests
         Assert.Equal("True", Text(answer, "InvoiceValid"))
         Assert.Equal("110.00", Text(answer, "BalanceOutstanding"))
         Assert.Equal("", Text(answer, "BillerReference"))
+        ' A name that merely contains a device name such as CON is valid input.
+        Assert.Equal("True", Text(New EvveLioWebService().ValidatePayment("web", "secret", "Contoso Consulting", "011234X", "INV1"), "InvoiceValid"))
     End Sub
 
     <Fact>
