@@ -312,6 +312,7 @@ Public NotInheritable Class clsConnection
 		iniSection.Item("User Id") = ""
 		iniSection.Item("PWD") = ""
 		iniSection.Item("Password") = ""
+		iniSection.Item("FID") = ""
 		iniSection.Item("EID") = LameEncrypt(Password)
 
 		mDsn.Save()

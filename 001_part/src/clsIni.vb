@@ -51,8 +51,8 @@ Partial Public NotInheritable Class clsIni
                 'Skip empty lines
             ElseIf trimmedline.Chars(0) = "["c Then
                 ' Drops the first and last characters whatever they are, so "[Main]" gives "Main".
-                ' "[]" gives an empty name and is ignored.
-                Dim sectionName As String = trimmedline.Substring(1, trimmedline.Length - 2)
+                ' "[]" and a lone "[" give an empty name and are ignored.
+                Dim sectionName As String = trimmedline.Substring(1, Math.Max(trimmedline.Length - 2, 0))
                 If String.IsNullOrEmpty(sectionName) Then
                     'do nothing
                 Else
@@ -174,13 +174,13 @@ Partial Public NotInheritable Class clsIni
                     If Not collapsedSections.ContainsKey(sectionName) Then
                         Return True
                     End If
-                    If Not mOriginalSections.Item(sectionName).Equals(collapsedSections.Item(sectionName)) Then
+                    If Not mOriginalSections.Item(sectionName).DictionaryEquals(collapsedSections.Item(sectionName)) Then
                         Return True
                     End If
                 Next
 
                 'Step 3. Else, if the default section has changed, it's dirty
-                If Not mOriginalDefaultSection.Equals(mDefaultSection) Then
+                If Not mOriginalDefaultSection.DictionaryEquals(mDefaultSection) Then
                     Return True
                 End If
 
@@ -223,12 +223,9 @@ Partial Public NotInheritable Class clsIni
         'Skip empty sections
         If Not section.Keys.Any Then Return False
 
-        'Section separator
-        Static afterFirstSection As Boolean = False 'if this is not the first section, vbcrlf is needed to separate
-        If afterFirstSection Then
+        'Section separator: a section after text already in the buffer needs a vbcrlf to separate it
+        If buffer.Length > 0 Then
             buffer.Append(vbCrLf)
-        Else
-            afterFirstSection = True
         End If
 
         'Section name

@@ -93,6 +93,22 @@ Public Class SmartOfficeTests
     End Sub
 
     <Fact>
+    Public Sub TheFirstConnectionMovesTheDsnPasswordIntoEidAndLaterOnesLeaveTheDsnAlone()
+        NewLedger(SmartOffice)
+        Dim dsn As String = IO.Path.Combine(GetLedgersFolder(), "01Test.dsn")
+        IO.File.AppendAllText(dsn, "FID=50505050" & vbCrLf)
+        Assert.Equal({"Success"}, Statuses(Import(Message("AddClient", "<Code>ONE</Code><Name>One</Name>"))))
+        Dim written As String = IO.File.ReadAllText(dsn)
+        Assert.Contains("EID=", written)
+        Assert.DoesNotContain("FID=", written)
+        Assert.DoesNotContain("PWD=", written)
+        Dim longAgo As New DateTime(2000, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+        IO.File.SetLastWriteTimeUtc(dsn, longAgo)
+        Assert.Equal({"Success"}, Statuses(Import(Message("AddClient", "<Code>TWO</Code><Name>Two</Name>"))))
+        Assert.Equal(longAgo, IO.File.GetLastWriteTimeUtc(dsn))
+    End Sub
+
+    <Fact>
     Public Sub ABatchAnswersEachClientAndAPartialSuccess()
         NewLedger(SmartOffice)
         Dim answer As XmlDocument = Import(Message("BatchInsertClient", "<Code>ONE</Code><Name>One</Name>" & TwoContacts, "<Code>exist</Code><Name>Duplicate</Name>", "<Code>TWO</Code><Name>Two</Name>"))
