@@ -258,6 +258,9 @@ Public Class clsContact
         If Not firstSave Then Exit Sub
 
         Commit()
+        ' Saved, so a second Save neither takes a new id nor inserts the row again.
+        mIsNew = False
+        mIsDirty = False
     End Sub
 
     Private Sub Commit()

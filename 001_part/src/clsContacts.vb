@@ -65,6 +65,7 @@ Public Class clsContacts
         ' FindIndex gives -1 for an unknown ID, and RemoveAt then throws
         ' ArgumentOutOfRangeException. The ID must be in the list.
         mContacts.RemoveAt(mContacts.FindIndex(Function(contact) contact.ContactID = id))
+        mIsDirty = True
         If Not mPrimaryID.HasValue OrElse (mPrimaryID.HasValue AndAlso mPrimaryID.Value <> id) Then Exit Sub
 
         ' When the removed contact was primary, the first remaining contact takes over, or the

@@ -70,6 +70,12 @@ Public MustInherit Class clsSOClient
   Public MustOverride ReadOnly Property ElectronicDeliveryDate As String
 
   ''' <summary>
+  ''' True when the message gives a value for the named element. An update leaves the stored
+  ''' value of a typed member alone when the message leaves it out.
+  ''' </summary>
+  Public MustOverride Function HasValue(elementName As String) As Boolean
+
+  ''' <summary>
   ''' Contacts belonging to this client. Nothing here guarantees the sequence is non-empty.
   ''' </summary>
   Public MustOverride ReadOnly Property ClientContacts As IEnumerable(Of clsSOClientContact)

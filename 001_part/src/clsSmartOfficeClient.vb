@@ -350,6 +350,10 @@ Public Class clsSmartOfficeClient
             End Get
         End Property
 
+        Public Overrides Function HasValue(elementName As String) As Boolean
+            Return Not String.IsNullOrEmpty(mXml.SelectText(ForwardSlash(ClientPath) & elementName, ""))
+        End Function
+
         Public Overrides ReadOnly Property ClientContacts As IEnumerable(Of clsSOClientContact)
             Get
                 Dim lstrPathContact As String
@@ -620,16 +624,16 @@ Public Class clsSmartOfficeClient
                         .StreetAddress.State = Left(client.StreetAddress.State, 10)
 
                         If (lenumActionType = ActionType.Add) OrElse
-                           ((lenumActionType = ActionType.Update) And Not String.IsNullOrEmpty(CStr(client.Activity))) Then
+                           ((lenumActionType = ActionType.Update) And client.HasValue("Activity")) Then
                             .Activity = client.Activity
                         End If
                         .Archivable = client.Archivable
                         If (lenumActionType = ActionType.Add) OrElse
-                            ((lenumActionType = ActionType.Update) And Not String.IsNullOrEmpty(CStr(client.AnzsicCode))) Then
+                            ((lenumActionType = ActionType.Update) And client.HasValue("ANZSICCode")) Then
                             .BusinessCodeID = client.AnzsicCode
                         End If
                         If (lenumActionType = ActionType.Add) OrElse
-                            ((lenumActionType = ActionType.Update) And Not String.IsNullOrEmpty(CStr(client.ComplianceType))) Then
+                            ((lenumActionType = ActionType.Update) And client.HasValue("ComplianceType")) Then
                             .ComplianceType = client.ComplianceType
                         End If
                         ' Set FSG dates (if the date doesn't already exist)
@@ -689,7 +693,7 @@ Public Class clsSmartOfficeClient
                         .LOADate = GetNullableDate(client.LOALARQ, client.LOALARQDate)
                         .LOEDate = GetNullableDate(client.LOE, client.LOEDate)
                         If (lenumActionType = ActionType.Add) OrElse
-                            ((lenumActionType = ActionType.Update) And Not String.IsNullOrEmpty(CStr(client.ASICType))) Then
+                            ((lenumActionType = ActionType.Update) And client.HasValue("ASICType")) Then
                             .AsicType = client.ASICType
                         End If
                         .Marketing = client.MarketingMaterial

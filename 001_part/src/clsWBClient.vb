@@ -14,7 +14,9 @@ Public Class clsWBClient
 
     Public ReadOnly Property IsDirty As Boolean
         Get
-            Return mIsDirty
+            ' The addresses change through their own objects, so they are compared with the
+            ' addresses as loaded or last saved.
+            Return mIsDirty OrElse Not mPostalAddress.IsSamePlaceAs(mOriginalPostalAddress) OrElse Not mStreetAddress.IsSamePlaceAs(mOriginalStreetAddress)
         End Get
     End Property
 
@@ -42,17 +44,20 @@ Public Class clsWBClient
             mPostalAddress.City = rec.StringField("City")
             mPostalAddress.State = rec.StringField("State")
             mPostalAddress.Postcode = rec.StringField("PostCode")
+            mPostalAddress.Country = rec.StringField("Country")
             mStreetAddress.Address1 = rec.StringField("AltAddress1")
             mStreetAddress.Address2 = rec.StringField("AltAddress2")
             mStreetAddress.City = rec.StringField("AltCity")
             mStreetAddress.State = rec.StringField("AltState")
             mStreetAddress.Postcode = rec.StringField("AltPostCode")
+            mStreetAddress.Country = rec.StringField("AltCountry")
             mTelephone = rec.StringField("Telephone")
             mFax = rec.StringField("Fax")
             mEmail = rec.StringField("Email")
             mWebAddress = rec.StringField("WebAddress")
             mTradingName = rec.StringField("RegisteredName")
             mABN = rec.StringField("ABN")
+            mMarketing = rec.BooleanField("Marketing")
             mCrossRefClientID = rec.IntegerField("CrossRefClientID")
             mActivity = rec.IntegerField("Activity")
             mArchivable = rec.BooleanField("Archivable")
@@ -82,6 +87,8 @@ Public Class clsWBClient
             mOriginalComplianceType = mComplianceType
             mOriginalAccountManagerID = mAccountManagerID
             mOriginalAssociateID = mAssociateID
+            mOriginalPostalAddress.CopyDataFrom(mPostalAddress)
+            mOriginalStreetAddress.CopyDataFrom(mStreetAddress)
         End Using
 
     End Sub
@@ -658,6 +665,12 @@ Public Class clsWBClient
             Commit()
             WriteClientLog()
         End If
+
+        ' A saved client is neither new nor changed, so saving it again adds no second row.
+        mIsNew = False
+        mIsDirty = False
+        mOriginalPostalAddress.CopyDataFrom(mPostalAddress)
+        mOriginalStreetAddress.CopyDataFrom(mStreetAddress)
     End Sub
 
     ''' <summary>
@@ -711,6 +724,8 @@ Public Class clsWBClient
     Private mOriginalComplianceType As Compliance = Compliance.Unknown
     Private mOriginalAccountManagerID As Integer
     Private mOriginalAssociateID As Integer
+    Private ReadOnly mOriginalPostalAddress As New clsWBAddress
+    Private ReadOnly mOriginalStreetAddress As New clsWBAddress
 
     ''' <summary>
     ''' ClientSQL uses the current ID. After Save allocates an ID for a new client, no row matches,
@@ -733,8 +748,6 @@ Public Class clsWBClient
                 .StringField("City") = mPostalAddress.City
                 .StringField("State") = mPostalAddress.State
                 .StringField("Postcode") = mPostalAddress.Postcode
-                ' Country and AltCountry are written here but are not read back by the
-                ' constructor.
                 .StringField("Country") = mPostalAddress.Country
                 .StringField("AltAddress1") = mStreetAddress.Address1
                 .StringField("AltAddress2") = mStreetAddress.Address2

@@ -191,14 +191,15 @@ Public Module modLookups
 
   Public ReadOnly Property GetComplianceTypeDescriptionFromType(complianceType As String) As String
     Get
-      ' Anything other than 0, 1 or 2 yields an empty string.
+      ' Anything other than 0, 1 or 2 yields an empty string. The cases are text, so empty or
+      ' non-numeric text is not converted to a number.
       Select Case complianceType
-        Case 0
+        Case "0"
           'Will be Unknown
           Return "Unknown"
-        Case 1
+        Case "1"
           Return "Retail"
-        Case 2
+        Case "2"
           Return "Wholesale"
         Case Else
           Return String.Empty

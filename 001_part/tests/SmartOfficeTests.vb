@@ -93,6 +93,16 @@ Public Class SmartOfficeTests
     End Sub
 
     <Fact>
+    Public Sub UpdateClientKeepsTheStoredValuesThatTheMessageLeavesOut()
+        Dim ledger As String = NewLedger(SmartOffice)
+        Execute(ledger, "UPDATE Client SET Country = 'Australia', AltCountry = 'New Zealand', Activity = 3, BusinessCodeID = 6322, ASICType = 2 WHERE ClientID = 5")
+        Assert.Equal("Client Updated", Text(Import(Message("UpdateClient", "<ClientID>5</ClientID><Name>Existing Ltd</Name>")), "UpdDesc"))
+        Dim client As DataRow = Query(ledger, "SELECT * FROM Client WHERE ClientID = 5").Rows(0)
+        Assert.Equal({"Australia", "New Zealand"}, {client("Country"), client("AltCountry")})
+        Assert.Equal({3, 6322, 2, 1}, {client("Activity"), client("BusinessCodeID"), client("ASICType"), client("FSRAType")})
+    End Sub
+
+    <Fact>
     Public Sub TheFirstConnectionMovesTheDsnPasswordIntoEidAndLaterOnesLeaveTheDsnAlone()
         NewLedger(SmartOffice)
         Dim dsn As String = IO.Path.Combine(GetLedgersFolder(), "01Test.dsn")
