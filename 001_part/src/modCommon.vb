@@ -82,9 +82,8 @@ Public Module modCommon
 
     Public Function BytesToImage(ByVal bytes() As Byte) As Image
         If bytes Is Nothing Then Return Nothing
-        Using ms As New MemoryStream(bytes)
-            Return Image.FromStream(ms)
-        End Using
+        ' The image reads from its stream for as long as it lives, so the stream is left open.
+        Return Image.FromStream(New MemoryStream(bytes))
     End Function
 
     ''' <summary>
@@ -265,15 +264,15 @@ Public Module modCommon
     End Function
 
     ''' <summary>
-    ''' Returns "Z" for a zero offset, or "+hh:mm" for an offset ahead of UTC. For example, a
-    ''' ten-hour offset gives "+10:00".
+    ''' Returns "Z" for a zero offset, "+hh:mm" for an offset ahead of UTC and "-hh:mm" for one
+    ''' behind it. For example, a ten-hour offset gives "+10:00".
     ''' </summary>
     Public Function GetTimeZoneIndicator() As String
         Dim utcOffset As TimeSpan = DateTimeOffset.Now.Offset
         If (utcOffset.Hours = 0 AndAlso utcOffset.Minutes = 0) Then
             Return "Z"
         End If
-        Return If(utcOffset.Ticks > 0, "+", "-") + utcOffset.Hours.ToString("00") + ":" + utcOffset.Minutes.ToString("00")
+        Return If(utcOffset.Ticks > 0, "+", "-") + Math.Abs(utcOffset.Hours).ToString("00") + ":" + Math.Abs(utcOffset.Minutes).ToString("00")
     End Function
 
     Public Function SpaceToPercent(ByVal text As String) As String

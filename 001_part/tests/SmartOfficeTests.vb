@@ -119,6 +119,20 @@ Public Class SmartOfficeTests
     End Sub
 
     <Fact>
+    Public Sub TheMessageTimeCarriesAnOffsetBehindUtc()
+        NewLedger(SmartOffice)
+        Dim zone As String = Environment.GetEnvironmentVariable("TZ")
+        Try
+            Environment.SetEnvironmentVariable("TZ", "Etc/GMT+5")
+            TimeZoneInfo.ClearCachedData()
+            Assert.Matches("T\d\d:\d\d:\d\d-05:00$", Text(Import(Message("AddClient", "<Code>ONE</Code><Name>One</Name>")), "MessageDateTime"))
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ABatchAnswersEachClientAndAPartialSuccess()
         NewLedger(SmartOffice)
         Dim answer As XmlDocument = Import(Message("BatchInsertClient", "<Code>ONE</Code><Name>One</Name>" & TwoContacts, "<Code>exist</Code><Name>Duplicate</Name>", "<Code>TWO</Code><Name>Two</Name>"))
