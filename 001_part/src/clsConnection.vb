@@ -949,7 +949,8 @@ Public NotInheritable Class clsConnection
 
 		' The column is added as nullable so existing rows can be filled before the NOT NULL
 		' change below.
-		ExecuteSql("ALTER TABLE " & table & " ADD [" & column & "] " & ModifySql(sqlDataType))
+		' The leading space lets ModifySql turn a bare " text" into Access's memo.
+		ExecuteSql("ALTER TABLE " & table & " ADD [" & column & "]" & ModifySql(" " & sqlDataType))
 
 		If allowNulls AndAlso initialValue Is Nothing Then
 			Exit Sub
@@ -1074,13 +1075,14 @@ Public NotInheritable Class clsConnection
 		Dim result As String
 
 		' Midnight values render date-only. Any other time appends a 24-hour time such as
-		' 14:05:00, and the month abbreviation comes from the current culture.
+		' 14:05:00. The month abbreviation is the invariant culture's, which the database reads
+		' whatever the current culture.
 		If dotNetDate.TimeOfDay = TimeSpan.Zero Then
-			result = Format(dotNetDate, "dd MMM yyyy")
+			result = dotNetDate.ToString("dd MMM yyyy", Globalization.CultureInfo.InvariantCulture)
 
 		Else
 			' The colons are escaped so a culture's own time separator is never used.
-			result = Format(dotNetDate, "dd MMM yyyy HH\:mm\:ss")
+			result = dotNetDate.ToString("dd MMM yyyy HH\:mm\:ss", Globalization.CultureInfo.InvariantCulture)
 
 		End If
 
@@ -1121,7 +1123,8 @@ Public NotInheritable Class clsConnection
 		Dim chars() As Char = {"0"c}
 		' For example, "12.00.2000" gives "12.00", then "12." after trimming zeros, then "12"
 		' after trimming the dot. "9.00.1399" gives "9.00.", then "9.00".
-		Dim fsv As String = Left(vers, 5).Trim(chars)
+		' Leading zeros go first, so Access's "00000008.00" gives "8.00", then "8".
+		Dim fsv As String = Left(vers.TrimStart(chars), 5).Trim(chars)
 
 		chars = {"."c}
 		Dim tidyFsv As String = fsv.TrimEnd(chars)

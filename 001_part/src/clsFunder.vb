@@ -30,8 +30,8 @@ Public Class clsFunder
         If funderID <= 0 Then Return
         mFunderID = CType(funderID, Funder)
         Dim rsFunder As clsRecordset = OpenReadOnly(SqlByID())
-        ' The ID is taken again from the row that was read.
-        mFunderID = CType(rsFunder.IntegerField("FundMLFunderID"), Funder)
+        ' The ID is taken again from the row that was read. With no row it stays as given.
+        If Not rsFunder.EOF Then mFunderID = CType(rsFunder.IntegerField("FundMLFunderID"), Funder)
 
         rsFunder = Nothing
     End Sub

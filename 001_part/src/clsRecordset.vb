@@ -46,15 +46,18 @@ Public NotInheritable Class clsRecordset
     ''' <param name="sql">SQL script to execute to open the recordset.</param>
     ''' <returns>Recordset created as a result of the SQL script asked for.</returns>
     Friend Shared Function OpenReadOnlyScript(connection As clsConnection, sql As String) As clsRecordset
-        ' If reading a result set throws, the script is passed to ExecuteSql instead. The
-        ' recordset then has no rows and only whatever schema FillSchema loaded.
+        ' If the schema of a result set cannot be read, nothing has run yet and the script is
+        ' passed to ExecuteSql instead. The recordset then has no rows and only whatever schema
+        ' FillSchema loaded. A failure in Fill is thrown: part of the script may already have run.
         Dim table = New DataTable()
+        Dim filling As Boolean = False
         Try
             Using adapter As DbDataAdapter = connection.NewAdapter(sql)
                 adapter.FillSchema(table, SchemaType.Mapped)
+                filling = True
                 adapter.Fill(table)
             End Using
-        Catch ex As Exception
+        Catch ex As Exception When Not filling
             connection.ExecuteSql(sql)
         End Try
         Return New clsRecordset(table)
@@ -139,9 +142,9 @@ Public NotInheritable Class clsRecordset
 
         ' Select new row
         If (mBOF Or mEOF) Then
-            ' The index is parked at -1, not left at the requested value. MoveNext from EOF
-            ' therefore goes to MoveTo(0), the first row. MovePrevious from BOF or EOF goes to
-            ' MoveTo(-2), which is BOF.
+            ' The index is parked at -1, not left at the requested value. MoveNext and
+            ' MovePrevious therefore start from the row count at EOF: MoveNext stays at EOF and
+            ' MovePrevious goes to the last row. MovePrevious from BOF stays at BOF.
             mRowIndex = -1
             SetRow(Nothing)
             Return False
@@ -167,11 +170,11 @@ Public NotInheritable Class clsRecordset
     End Function
 
     Public Function MovePrevious() As Boolean
-        Return MoveTo(mRowIndex - 1)
+        Return MoveTo(If(mEOF, mRows.Count, mRowIndex) - 1)
     End Function
 
     Public Function MoveNext() As Boolean
-        Return MoveTo(mRowIndex + 1)
+        Return MoveTo(If(mEOF, mRows.Count, mRowIndex + 1))
     End Function
 
     ''' <summary>

@@ -90,7 +90,8 @@ Public Structure strMaybe(Of T)
 
     Public Overrides Function ToString() As String
         If mIsSet Then
-            Return mValue.ToString()
+            ' A set Nothing prints as "".
+            Return If(mValue Is Nothing, "", mValue.ToString())
         End If
         ' A set string "[not set]" prints the same as an unset maybe.
         Return "[not set]"
@@ -116,7 +117,8 @@ Public Structure strMaybe(Of T)
         ' An unset maybe hashes to 0, the same as a set Integer 0, which is allowed since those
         ' values are unequal.
         If Not mIsSet Then Return 0
-        Return mValue.GetHashCode()
+        ' The comparer that Equals uses, which also hashes a set Nothing.
+        Return EqualityComparer(Of T).Default.GetHashCode(mValue)
     End Function
 
 End Structure
