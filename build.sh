@@ -6,7 +6,7 @@ cd "$(dirname "$0")"
 source settings.env
 export MONO_IOMAP=all SQLSTUB_PORT=$((SQLSTUB_PORT + 1)) SQLSTUB_DATA="$PWD/$RUN_DIR/test-ledgers"
 
-dotnet build -nologo -v q 001_part/src/App.vbproj
+dotnet build -nologo -v q EvveLioWebService/src/App.vbproj
 dotnet build -nologo -v q stubs/SqlServer/SqlServerStandIn.csproj
 rm -rf "$SQLSTUB_DATA"
 mkdir -p "$SQLSTUB_DATA"
@@ -15,5 +15,5 @@ stub=$!
 trap 'kill $stub' EXIT
 for _ in $(seq 50); do (exec 3<>"/dev/tcp/127.0.0.1/$SQLSTUB_PORT") 2>/dev/null && break; sleep 0.2; done
 
-dotnet test -nologo 002_EvveLioNowClientWebService/tests
-dotnet test -nologo 001_part/tests
+dotnet test -nologo EvveLioNowClientWebService/tests
+dotnet test -nologo EvveLioWebService/tests

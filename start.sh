@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts one web service on this machine: ./start.sh EvveLioWebService | EvveLioNowClientWebService
 # It builds the projects, lays out the site under $RUN_DIR, starts the SQL Server stand-in (with
-# a 01Demo ledger made from 001_part/sql/Ledger.sql and Demo.sql when there is none yet), then
+# a 01Demo ledger made from EvveLioWebService/sql/Ledger.sql and Demo.sql when there is none yet), then
 # mono-fastcgi-server4 behind nginx on 127.0.0.1:$EVVELIO_PORT or $EVVELIONOW_PORT.
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -9,21 +9,21 @@ source settings.env
 export MONO_IOMAP=all SQLSTUB_PORT SQLSTUB_DATA="$PWD/$RUN_DIR/ledgers"
 
 case "${1:-}" in
-  EvveLioWebService) part=001_part; port=$EVVELIO_PORT; fcgi=$((EVVELIO_PORT + 1000)) ;;
-  EvveLioNowClientWebService) part=002_EvveLioNowClientWebService; port=$EVVELIONOW_PORT; fcgi=$((EVVELIONOW_PORT + 1000)) ;;
+  EvveLioWebService) part=EvveLioWebService; port=$EVVELIO_PORT; fcgi=$((EVVELIO_PORT + 1000)) ;;
+  EvveLioNowClientWebService) part=EvveLioNowClientWebService; port=$EVVELIONOW_PORT; fcgi=$((EVVELIONOW_PORT + 1000)) ;;
   *) echo "usage: $0 EvveLioWebService|EvveLioNowClientWebService" >&2; exit 2 ;;
 esac
 run="$PWD/$RUN_DIR"
 site="$run/$1"
 mkdir -p "$run" "$SQLSTUB_DATA" "$site/bin" "$site/Data"
 
-dotnet build -v q -nologo 001_part/src/App.vbproj
+dotnet build -v q -nologo EvveLioWebService/src/App.vbproj
 dotnet build -v q -nologo stubs/SqlServer/SqlServerStandIn.csproj
 stub="dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll"
 
 # The stand-in, unless one already answers on its port.
 if ! (exec 3<>"/dev/tcp/127.0.0.1/$SQLSTUB_PORT") 2>/dev/null; then
-  [ -f "$SQLSTUB_DATA/01Demo.db" ] || $stub --create 01Demo 001_part/sql/Ledger.sql 001_part/sql/Demo.sql
+  [ -f "$SQLSTUB_DATA/01Demo.db" ] || $stub --create 01Demo EvveLioWebService/sql/Ledger.sql EvveLioWebService/sql/Demo.sql
   nohup $stub > "$run/sqlserver.log" 2>&1 &
   for _ in $(seq 50); do (exec 3<>"/dev/tcp/127.0.0.1/$SQLSTUB_PORT") 2>/dev/null && break; sleep 0.2; done
 fi
@@ -31,7 +31,7 @@ fi
 # The site: the .asmx page, Web.config, the built assemblies and the ledgers' DSN files. A DSN
 # already there is kept (the service rewrites its password on first use); SERVER is the setting.
 cp $part/site/*.asmx $part/site/Web.config "$site/"
-cp 001_part/src/bin/Debug/net48/*.dll "$site/bin/"
+cp EvveLioWebService/src/bin/Debug/net48/*.dll "$site/bin/"
 for dsn in $part/site/Data/*.dsn; do
   [ -f "$site/Data/$(basename "$dsn")" ] || sed "s/^SERVER=.*\r$/SERVER=127.0.0.1,$SQLSTUB_PORT\r/" "$dsn" > "$site/Data/$(basename "$dsn")"
 done

@@ -20,10 +20,10 @@ Public Module TestLedger
         Dim name As String = "T" & Guid.NewGuid().ToString("N")
         Execute("master", "CREATE DATABASE " & name)
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(folder, "001_part", "sql", "Ledger.sql"))
+        Do Until File.Exists(Path.Combine(folder, "EvveLioWebService", "sql", "Ledger.sql"))
             folder = Path.GetDirectoryName(folder.TrimEnd("/"c))
         Loop
-        Execute(name, File.ReadAllText(Path.Combine(folder, "001_part", "sql", "Ledger.sql")))
+        Execute(name, File.ReadAllText(Path.Combine(folder, "EvveLioWebService", "sql", "Ledger.sql")))
         For Each sql As String In rows
             Execute(name, sql)
         Next

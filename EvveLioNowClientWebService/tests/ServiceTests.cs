@@ -17,8 +17,8 @@ namespace EvveLioNowClientWebService.Tests
         {
             string name = "N" + Guid.NewGuid().ToString("N");
             string folder = AppDomain.CurrentDomain.BaseDirectory;
-            while (!File.Exists(Path.Combine(folder, "001_part", "sql", "Ledger.sql"))) folder = Path.GetDirectoryName(folder.TrimEnd('/'));
-            foreach (var (database, sql) in new[] { ("master", "CREATE DATABASE " + name), (name, File.ReadAllText(Path.Combine(folder, "001_part", "sql", "Ledger.sql"))) })
+            while (!File.Exists(Path.Combine(folder, "EvveLioWebService", "sql", "Ledger.sql"))) folder = Path.GetDirectoryName(folder.TrimEnd('/'));
+            foreach (var (database, sql) in new[] { ("master", "CREATE DATABASE " + name), (name, File.ReadAllText(Path.Combine(folder, "EvveLioWebService", "sql", "Ledger.sql"))) })
             {
                 using (var connection = new SqlConnection($"Address={Server};Database={database};User ID=test;Password=test"))
                 {
