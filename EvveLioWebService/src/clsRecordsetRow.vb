@@ -2,7 +2,6 @@ Imports System.Data.SqlClient
 Imports System.Drawing
 Imports System.Runtime.InteropServices
 Imports EvveLioNowClientWebService
-Imports EvveLioNowClientWebService.Labels
 
 ''' <summary>
 ''' Wraps a single DataRow. Every accessor looks up the column by name, so an unknown name throws

@@ -2,7 +2,6 @@ Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Xml
-Imports EvveLioNowClientWebService.EvSmartOfficeService
 
 Public Module modCommon
 
