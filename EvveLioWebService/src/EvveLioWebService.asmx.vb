@@ -341,17 +341,17 @@ Public Class EvveLioWebService
 
     Private Function GetDSN(LedgerID As String, Optional SmartOffice As Boolean = False) As String
         Dim filePath As String
-        Dim fileLedggerID As String
+        Dim fileLedgerID As String
         Dim dsn As String = ""
 
         For Each filePath In Directory.GetFiles(GetLedgersFolder, "*.dsn")
             If SmartOffice = False Then
-                fileLedggerID = Microsoft.VisualBasic.Left$(Path.GetFileName(filePath), 2)
+                fileLedgerID = Microsoft.VisualBasic.Left$(Path.GetFileName(filePath), 2)
             Else
-                fileLedggerID = Path.GetFileNameWithoutExtension(filePath)
+                fileLedgerID = Path.GetFileNameWithoutExtension(filePath)
             End If
 
-            If fileLedggerID = LedgerID Then
+            If fileLedgerID = LedgerID Then
                 dsn = Path.GetFileNameWithoutExtension(filePath)
             End If
         Next filePath
@@ -373,8 +373,8 @@ Public Class EvveLioWebService
     Private Function RegisteredForFunder(funder As String) As Boolean
         Dim rs As clsRecordset
         Dim funders As New HashSet(Of String)
-        Dim f As String() 'array
-        Dim fnd As String
+        Dim funderIDs As String()
+        Dim funderID As String
 
         rs = OpenReadOnly("SELECT Funders FROM Registration")
         If rs.EOF Then
@@ -382,12 +382,12 @@ Public Class EvveLioWebService
         Else
             If Not String.IsNullOrEmpty(rs("Funders")) Then
                 ' now split comma-separated list
-                f = rs("Funders").Split(New Char() {","c})
-                For Each fnd In f
-                    If ValidFunder(CInt(fnd)) Then
-                        funders.Add([Enum].GetName(GetType(Funder), CInt(fnd)))
+                funderIDs = rs("Funders").Split(New Char() {","c})
+                For Each funderID In funderIDs
+                    If ValidFunder(CInt(funderID)) Then
+                        funders.Add([Enum].GetName(GetType(Funder), CInt(funderID)))
                     End If
-                Next fnd
+                Next funderID
 
             End If
 
@@ -461,7 +461,7 @@ Public Class EvveLioWebService
         Dim xml As New clsXmlDocument
 
         Dim client As clsWBClient
-        Dim clientID As Integer
+        Dim externalID As Integer
         Dim invoiceID As Integer
         Dim invoices As New List(Of clsInvoice)
 
@@ -477,12 +477,12 @@ Public Class EvveLioWebService
         mClientBalance = 0
 
         If Not isClientFound Then
-            clientID = CInt(Microsoft.VisualBasic.Left(mExternalClientID, result - 1))
+            externalID = CInt(Microsoft.VisualBasic.Left(mExternalClientID, result - 1))
         Else
-            clientID = CInt(mExternalClientID)
+            externalID = CInt(mExternalClientID)
         End If
 
-        client = New clsWBClient(GetClientIDFromExternalClientID(clientID, isClientFound))
+        client = New clsWBClient(GetClientIDFromExternalClientID(externalID, isClientFound))
 
         isUnallocatedCash = mInvoiceReference.ToLower = "balanceoutstanding"
         If Not isUnallocatedCash Then
@@ -580,36 +580,36 @@ Public Class EvveLioWebService
 
             ' these are the risk-section-underwriter
             Dim trans As IEnumerable(Of clsRiskTransaction) = invoice.RiskTrans.Where(Function(riskTran) riskTran.Risk.ClientID = client.ClientID)
-            Dim invoiceriskgroups = trans.GroupBy(Function(riskTran) riskTran.Risk.SectionID)
+            Dim sectionGroups = trans.GroupBy(Function(riskTran) riskTran.Risk.SectionID)
 
             ' Put invoice riskTransactions grouped by underwriterID
-            Dim trans2 As New Dictionary(Of Integer, List(Of clsRiskTransaction))
-            For Each riskgrp As IGrouping(Of Integer, clsRiskTransaction) In invoiceriskgroups
-                Dim uid As Integer = (From riskTran In riskgrp Where riskTran.Risk.IsNormal Select riskTran.Risk.UnderwriterID).First
-                If trans2.ContainsKey(uid) Then
-                    trans2(uid).AddRange(riskgrp)
+            Dim transByUnderwriter As New Dictionary(Of Integer, List(Of clsRiskTransaction))
+            For Each sectionGroup As IGrouping(Of Integer, clsRiskTransaction) In sectionGroups
+                Dim normalUnderwriterID As Integer = (From riskTran In sectionGroup Where riskTran.Risk.IsNormal Select riskTran.Risk.UnderwriterID).First
+                If transByUnderwriter.ContainsKey(normalUnderwriterID) Then
+                    transByUnderwriter(normalUnderwriterID).AddRange(sectionGroup)
                 Else
-                    trans2.Add(uid, riskgrp.ToList)
+                    transByUnderwriter.Add(normalUnderwriterID, sectionGroup.ToList)
                 End If
             Next
 
 
             'Loop through final underwriter groupings for sending to funder
-            For Each trans1 As List(Of clsRiskTransaction) In trans2.Values
-                Dim riskTran1 As clsRisk = (From riskTran In trans1 Where riskTran.Risk.IsNormal Select riskTran.Risk).First
-                Dim pAmount As Decimal = trans1.ClientBalance
+            For Each underwriterTrans As List(Of clsRiskTransaction) In transByUnderwriter.Values
+                Dim normalRisk As clsRisk = (From riskTran In underwriterTrans Where riskTran.Risk.IsNormal Select riskTran.Risk).First
+                Dim pAmount As Decimal = underwriterTrans.ClientBalance
 
                 If invoice.Category.IsQuote Then
-                    pAmount = trans1.Premium.TotalPremiumTotal
+                    pAmount = underwriterTrans.Premium.TotalPremiumTotal
                 End If
 
                 FundMLInsertPolicy(policiesElement, funder,
                                funderClass,
-                                riskTran1.PolicyNumber,
+                                normalRisk.PolicyNumber,
                                invoice, False, policy.IsCoinsurance, pAmount,
                                policy.ComplianceType,
                                client,
-                               riskTran1.Underwriter, amounts)
+                               normalRisk.Underwriter, amounts)
             Next
         Next
 

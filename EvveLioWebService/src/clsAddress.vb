@@ -2,11 +2,11 @@ Public Class clsAddress
 
     Private mXML As clsXmlElement
     Private mAddressType As AddressType
-    Private mAddress1 As String
-    Private mAddress2 As String
-    Private mCity As String
-    Private mPostcode As String
-    Private mState As String
+    Private mAddress1Path As String
+    Private mAddress2Path As String
+    Private mCityPath As String
+    Private mPostcodePath As String
+    Private mStatePath As String
     Public Sub New(xml As clsXmlElement, type As AddressType)
         mXML = xml
         mAddressType = type
@@ -15,48 +15,48 @@ Public Class clsAddress
 
     Public ReadOnly Property Address1 As String
         Get
-            Return mXML.SelectText(mAddress1, "")
+            Return mXML.SelectText(mAddress1Path, "")
         End Get
     End Property
 
     Public ReadOnly Property Address2 As String
         Get
-            Return mXML.SelectText(mAddress2, "")
+            Return mXML.SelectText(mAddress2Path, "")
         End Get
     End Property
 
     Public ReadOnly Property City As String
         Get
-            Return mXML.SelectText(mCity, "")
+            Return mXML.SelectText(mCityPath, "")
         End Get
     End Property
 
     Public ReadOnly Property Postcode As String
         Get
-            Return mXML.SelectText(mPostcode, "")
+            Return mXML.SelectText(mPostcodePath, "")
         End Get
     End Property
 
     Public ReadOnly Property State As String
         Get
-            Return mXML.SelectText(mState, "")
+            Return mXML.SelectText(mStatePath, "")
         End Get
     End Property
 
     Private Sub InitialiseTypeVars()
         Select Case mAddressType
             Case AddressType.Postal
-                mAddress1 = "PostalAddress1"
-                mAddress2 = "PostalAddress2"
-                mCity = "PostalAddressCity"
-                mPostcode = "PostalAddressPC"
-                mState = "PostalAddressState"
+                mAddress1Path = "PostalAddress1"
+                mAddress2Path = "PostalAddress2"
+                mCityPath = "PostalAddressCity"
+                mPostcodePath = "PostalAddressPC"
+                mStatePath = "PostalAddressState"
             Case AddressType.Street
-                mAddress1 = "Address1"
-                mAddress2 = "Address2"
-                mCity = "City"
-                mPostcode = "PostCode"
-                mState = "AddressState"
+                mAddress1Path = "Address1"
+                mAddress2Path = "Address2"
+                mCityPath = "City"
+                mPostcodePath = "PostCode"
+                mStatePath = "AddressState"
         End Select
     End Sub
 

@@ -176,9 +176,9 @@ Public Class clsSmartOfficeClient
 
         Public Overrides ReadOnly Property Activity As EntityActivity
             Get
-                Dim lintActivity = mXml.SelectText(ForwardSlash(ClientPath) & "Activity", "")
+                Dim lstrActivity = mXml.SelectText(ForwardSlash(ClientPath) & "Activity", "")
                 ' A missing or blank Activity gives Active. A non-numeric value makes CInt throw.
-                Return CType(If(String.IsNullOrEmpty(lintActivity), CInt(EntityActivity.Active), CInt(lintActivity)), EntityActivity)
+                Return CType(If(String.IsNullOrEmpty(lstrActivity), CInt(EntityActivity.Active), CInt(lstrActivity)), EntityActivity)
             End Get
         End Property
 
@@ -198,10 +198,10 @@ Public Class clsSmartOfficeClient
 
         Public Overrides ReadOnly Property ComplianceType As Compliance
             Get
-                Dim lintComplianceType = mXml.SelectText(ForwardSlash(ClientPath) & "ComplianceType", "")
+                Dim lstrComplianceType = mXml.SelectText(ForwardSlash(ClientPath) & "ComplianceType", "")
                 ' CType from a string to an enum converts the numeric text. A blank value gives
                 ' Compliance.Unknown.
-                Return If(String.IsNullOrEmpty(lintComplianceType), Compliance.Unknown, CType(lintComplianceType, Compliance))
+                Return If(String.IsNullOrEmpty(lstrComplianceType), Compliance.Unknown, CType(lstrComplianceType, Compliance))
             End Get
         End Property
 
@@ -219,8 +219,8 @@ Public Class clsSmartOfficeClient
 
         Public Overrides ReadOnly Property ASICType As ASIC
             Get
-                Dim lintASICType = mXml.SelectText(ForwardSlash(ClientPath) & "ASICType", "")
-                Return If(String.IsNullOrEmpty(lintASICType), ASIC.NotApplicable, CType(lintASICType, ASIC))
+                Dim lstrASICType = mXml.SelectText(ForwardSlash(ClientPath) & "ASICType", "")
+                Return If(String.IsNullOrEmpty(lstrASICType), ASIC.NotApplicable, CType(lstrASICType, ASIC))
             End Get
         End Property
 
@@ -516,7 +516,7 @@ Public Class clsSmartOfficeClient
     Public Function ProcessClient() As XmlDocument
 
         Dim xmlResponse As New clsXmlDocument
-        Dim xmlReponseMessageBody As New clsXmlDocument
+        Dim xmlResponseMessageBody As New clsXmlDocument
         Dim xmlResponseMessageBodyOther As clsXmlDocument = Nothing
         Dim xmlRecordStatus As New clsXmlDocument
         Dim objSmartOfficeOptions As New clsWBSmartOfficeOptions
@@ -537,7 +537,7 @@ Public Class clsSmartOfficeClient
         xmlResponse.DocumentElement.NewTextElement("SenderId", SmartOfficeUrn("evvelio"))
         xmlResponse.DocumentElement.NewTextElement("ReceiverId", SmartOfficeUrn("smartoffice"))
 
-        xmlReponseMessageBody.NewElement("Messages", "http://tempuri.org/")
+        xmlResponseMessageBody.NewElement("Messages", "http://tempuri.org/")
 
         ' ######## Primary Loop for all client ########
 
@@ -564,14 +564,14 @@ Public Class clsSmartOfficeClient
                     ' For an add, the code is checked against stored clients before anything is
                     ' written. The code is trimmed for this lookup only.
                     If GetClientIDFromClientCode(client.Code.Trim) > 0 Then
-                        InsertClientError(client.ExtSysClientCode, SmartOfficeError.Exception, "Client code already exists", xmlReponseMessageBody)
+                        InsertClientError(client.ExtSysClientCode, SmartOfficeError.Exception, "Client code already exists", xmlResponseMessageBody)
                         lblnError = True
                     End If
                 Case ActionType.Update
                     ' For an update, the ID must already exist; IsNew marks an ID with no stored
                     ' record.
                     If objClient.IsNew Then
-                        InsertClientError(client.ExtSysClientCode, SmartOfficeError.Exception, "ClientID doesn't exists in EvveLio", xmlReponseMessageBody)
+                        InsertClientError(client.ExtSysClientCode, SmartOfficeError.Exception, "ClientID doesn't exists in EvveLio", xmlResponseMessageBody)
                         lblnError = True
                     End If
             End Select
@@ -850,7 +850,7 @@ Public Class clsSmartOfficeClient
                     End With
 
                     lstrMessage = "Error setting client message body"
-                    With xmlReponseMessageBody.DocumentElement.NewElement("Message")
+                    With xmlResponseMessageBody.DocumentElement.NewElement("Message")
 
                         ' BEGIN new MessageStatus element
                         With .NewElement("MessageStatus")
@@ -879,7 +879,7 @@ Public Class clsSmartOfficeClient
                 Catch ex As Exception
                     ' One failing client adds an error Message and is counted, and the loop
                     ' carries on with the next client.
-                    InsertClientError(client.ExtSysClientCode, SmartOfficeError.Exception, lstrMessage, xmlReponseMessageBody, ex.Message)
+                    InsertClientError(client.ExtSysClientCode, SmartOfficeError.Exception, lstrMessage, xmlResponseMessageBody, ex.Message)
                     lintNoOfErrors += 1
                 End Try
             Else
@@ -903,7 +903,7 @@ Public Class clsSmartOfficeClient
 
         ' The overall status is inserted before the Messages body in the response.
         xmlResponse.DocumentElement.InsertElement(xmlRecordStatus.DocumentElement)
-        xmlResponse.DocumentElement.InsertElement(xmlReponseMessageBody.DocumentElement)
+        xmlResponse.DocumentElement.InsertElement(xmlResponseMessageBody.DocumentElement)
         Return xmlResponse.Document
 
     End Function

@@ -104,7 +104,7 @@ Public Class clsUnderwriter
 
 #End Region
 
-#Region "Load and Save"
+#Region "Account type"
 
     ''' <summary>
     ''' Any AccountType other than "N" or "C" makes both IsNormal and IsCoinsurance False.

@@ -294,16 +294,16 @@ Public Module modCommon
 
         Dim name As String = GetName(firstName, lastName)
 
-        Dim suffix As String = Trim(title)
+        Dim trimmedTitle As String = Trim(title)
 
         If name.Length > 0 Then
-            If suffix.Length > 0 Then
-                Return suffix & " " & name
+            If trimmedTitle.Length > 0 Then
+                Return trimmedTitle & " " & name
             Else
                 Return name
             End If
         Else
-            Return suffix
+            Return trimmedTitle
         End If
 
 
@@ -405,16 +405,16 @@ Public Module modCommon
 
     End Function
 
-    Public Function FundMLDate(ByVal dateVariant As DateTime) As String
-        Return Format(dateVariant, ISO_DATE_FORMAT)
+    Public Function FundMLDate(ByVal dateValue As DateTime) As String
+        Return Format(dateValue, ISO_DATE_FORMAT)
     End Function
 
     ''' <summary>
     ''' "#0.00" always keeps two decimals and a leading zero, so 0.5 gives "0.50". No group
     ''' separators are added.
     ''' </summary>
-    Public Function FundMLCurrency(ByVal currencyVariant As Decimal) As String
-        Return Format(currencyVariant, "#0.00")
+    Public Function FundMLCurrency(ByVal amount As Decimal) As String
+        Return Format(amount, "#0.00")
     End Function
 
 End Module
