@@ -588,15 +588,15 @@ Public Class clsSmartOfficeClient
                             ' The client code is written only when adding, so updates never change
                             ' an existing code. Left cuts every value to its stored width, e.g. a
                             ' 12-character code is kept as its first 10.
-                            .Code = Left(client.Code, 10)
+                            .Code = Left(client.Code, CLIENT_CODE_LENGTH)
                         End If
-                        .Name = Left(client.Name, 50)
-                        .TradingName = Left(client.DoingBusinessAs, 50)
-                        .ABN = Left(client.ABN, 20)
-                        .Telephone = Left(client.Telephone, 50)
-                        .Fax = Left(client.Fax, 50)
-                        .Email = Left(client.Email, 100)
-                        .WebAddress = Left(client.Web, 100)
+                        .Name = Left(client.Name, CLIENT_NAME_LENGTH)
+                        .TradingName = Left(client.DoingBusinessAs, CLIENT_TRADING_NAME_LENGTH)
+                        .ABN = Left(client.ABN, CLIENT_ABN_LENGTH)
+                        .Telephone = Left(client.Telephone, CLIENT_TELEPHONE_LENGTH)
+                        .Fax = Left(client.Fax, CLIENT_FAX_LENGTH)
+                        .Email = Left(client.Email, CLIENT_EMAIL_LENGTH)
+                        .WebAddress = Left(client.Web, CLIENT_WEBADDRESS_LENGTH)
                         ' On update, a blank group, associate or account manager keeps the stored
                         ' link. On add the lookup always runs, even for a blank code.
                         If (lenumActionType = ActionType.Add) OrElse
@@ -611,17 +611,17 @@ Public Class clsSmartOfficeClient
                            ((lenumActionType = ActionType.Update) And Not String.IsNullOrEmpty(client.AccountManager)) Then
                             .AccountManagerID = GetAccountManagerIDFromCode(client.AccountManager)
                         End If
-                        .PostalAddress.Address1 = Left(client.PostalAddress.Address1, 50)
-                        .PostalAddress.Address2 = Left(client.PostalAddress.Address2, 50)
-                        .PostalAddress.City = Left(client.PostalAddress.City, 50)
-                        .PostalAddress.Postcode = Left(client.PostalAddress.Postcode, 8)
-                        .PostalAddress.State = Left(client.PostalAddress.State, 10)
+                        .PostalAddress.Address1 = Left(client.PostalAddress.Address1, CLIENT_ADDRESS1_LENGTH)
+                        .PostalAddress.Address2 = Left(client.PostalAddress.Address2, CLIENT_ADDRESS2_LENGTH)
+                        .PostalAddress.City = Left(client.PostalAddress.City, CLIENT_CITY_LENGTH)
+                        .PostalAddress.Postcode = Left(client.PostalAddress.Postcode, CLIENT_POSTCODE_LENGTH)
+                        .PostalAddress.State = Left(client.PostalAddress.State, CLIENT_STATE_LENGTH)
 
-                        .StreetAddress.Address1 = Left(client.StreetAddress.Address1, 50)
-                        .StreetAddress.Address2 = Left(client.StreetAddress.Address2, 50)
-                        .StreetAddress.City = Left(client.StreetAddress.City, 50)
-                        .StreetAddress.Postcode = Left(client.StreetAddress.Postcode, 8)
-                        .StreetAddress.State = Left(client.StreetAddress.State, 10)
+                        .StreetAddress.Address1 = Left(client.StreetAddress.Address1, CLIENT_ALTADDRESS1_LENGTH)
+                        .StreetAddress.Address2 = Left(client.StreetAddress.Address2, CLIENT_ALTADDRESS2_LENGTH)
+                        .StreetAddress.City = Left(client.StreetAddress.City, CLIENT_ALTCITY_LENGTH)
+                        .StreetAddress.Postcode = Left(client.StreetAddress.Postcode, CLIENT_ALTPOSTCODE_LENGTH)
+                        .StreetAddress.State = Left(client.StreetAddress.State, CLIENT_ALTSTATE_LENGTH)
 
                         If (lenumActionType = ActionType.Add) OrElse
                            ((lenumActionType = ActionType.Update) And client.HasValue("Activity")) Then
@@ -702,24 +702,24 @@ Public Class clsSmartOfficeClient
                         ' Contact preference flags are always overwritten. Their detail values
                         ' replace the stored ones only when the trimmed incoming value is
                         ' non-blank.
-                        If Not String.IsNullOrEmpty(client.ContactByPhoneVal.Trim) Then .TelephoneContact = Left(client.ContactByPhoneVal.Trim, 50)
+                        If Not String.IsNullOrEmpty(client.ContactByPhoneVal.Trim) Then .TelephoneContact = Left(client.ContactByPhoneVal.Trim, CLIENT_TELEPHONECONTACT_LENGTH)
                         .ContactByMail = client.ContactByMail
 
-                        If Not String.IsNullOrEmpty(client.ContactByMailVal.Trim) Then .MailContact = Left(client.ContactByMailVal.Trim, 50)
+                        If Not String.IsNullOrEmpty(client.ContactByMailVal.Trim) Then .MailContact = Left(client.ContactByMailVal.Trim, CLIENT_MAILCONTACT_LENGTH)
                         .ContactByEmail = client.ContactByEmail
 
-                        If Not String.IsNullOrEmpty(client.ContactByEmailVal.Trim) Then .EmailContact = Left(client.ContactByEmailVal.Trim, 50)
+                        If Not String.IsNullOrEmpty(client.ContactByEmailVal.Trim) Then .EmailContact = Left(client.ContactByEmailVal.Trim, CLIENT_EMAILCONTACT_LENGTH)
 
                         .ContactBySms = client.ContactBySms
-                        If Not String.IsNullOrEmpty(client.ContactBySmsVal.Trim) Then .SmsContact = Left(client.ContactBySmsVal.Trim, 50)
+                        If Not String.IsNullOrEmpty(client.ContactBySmsVal.Trim) Then .SmsContact = Left(client.ContactBySmsVal.Trim, CLIENT_SMSCONTACT_LENGTH)
 
-                        .BankAccount.BSBNumber = Left(client.BankBranchNumber, 6)
-                        .BankAccount.AccountNumber = Left(client.AccountNumber, 15)
-                        .BankAccount.AccountName = Left(client.AccountName, 32)
+                        .BankAccount.BSBNumber = Left(client.BankBranchNumber, CLIENTBANKACCOUNT_BSBNUMBER_LENGTH)
+                        .BankAccount.AccountNumber = Left(client.AccountNumber, CLIENTBANKACCOUNT_ACCOUNTNUMBER_LENGTH)
+                        .BankAccount.AccountName = Left(client.AccountName, CLIENTBANKACCOUNT_ACCOUNTNAME_LENGTH)
                         ' The SmartOffice client reference is written only while empty, so the
                         ' first reference stored is kept.
                         If String.IsNullOrEmpty(.SmartOfficeExternalReference.SmartOfficeClientReference) Then
-                            .SmartOfficeExternalReference.SmartOfficeClientReference = Left(client.ExtSysClientCode, 50)
+                            .SmartOfficeExternalReference.SmartOfficeClientReference = Left(client.ExtSysClientCode, CLIENTSMARTOFFICE_SMARTOFFICECLIENTREF_LENGTH)
                         End If
                         .ElectronicDeliveryDate = GetNullableDate(client.ElectronicDeliveryDate IsNot Nothing, client.ElectronicDeliveryDate)
 
@@ -758,19 +758,19 @@ Public Class clsSmartOfficeClient
 
                                 If objClientContact IsNot Nothing Then
                                     With objClientContact
-                                        .FirstName = Left(clientContact.FirstName, 50)
+                                        .FirstName = Left(clientContact.FirstName, CLIENTCONTACT_FIRSTNAME_LENGTH)
                                         ' The surname is skipped when it repeats the first name,
                                         ' so a single name sent in both fields is not stored
                                         ' twice.
-                                        If clientContact.FirstName.Trim <> clientContact.Surname.Trim Then .LastName = Left(clientContact.Surname, 20)
+                                        If clientContact.FirstName.Trim <> clientContact.Surname.Trim Then .LastName = Left(clientContact.Surname, CLIENTCONTACT_LASTNAME_LENGTH)
 
-                                        .Title = Left(clientContact.Salutation, 10)
-                                        .JobTitle = Left(clientContact.Position, 50)
+                                        .Title = Left(clientContact.Salutation, CLIENTCONTACT_TITLE_LENGTH)
+                                        .JobTitle = Left(clientContact.Position, CLIENTCONTACT_JOBTITLE_LENGTH)
                                         .DateOfBirth = GetNullableDate(Not String.IsNullOrEmpty(clientContact.DateOfBirth), clientContact.DateOfBirth)
-                                        .Telephone = Left(clientContact.PhoneNo, 20)
-                                        .Fax = Left(clientContact.FaxNo, 20)
-                                        .Mobile = Left(clientContact.MobileNo, 20)
-                                        .Email = Left(clientContact.EmailAddress, 50)
+                                        .Telephone = Left(clientContact.PhoneNo, CLIENTCONTACT_TELEPHONE_LENGTH)
+                                        .Fax = Left(clientContact.FaxNo, CLIENTCONTACT_FAX_LENGTH)
+                                        .Mobile = Left(clientContact.MobileNo, CLIENTCONTACT_MOBILE_LENGTH)
+                                        .Email = Left(clientContact.EmailAddress, CLIENTCONTACT_EMAIL_LENGTH)
                                         ' As with the client, the contact's SmartOffice reference
                                         ' is only filled while empty.
                                         If String.IsNullOrEmpty(.SmartOfficeContactReference.SmartOfficeContactReference) Then
@@ -939,16 +939,16 @@ Public Class clsSmartOfficeClient
     End Sub
 
     ''' <summary>
-    ''' Only Success, 200 and 900 have their own descriptions; any other code reads "Error".
+    ''' Only Success, PartialSuccess and Exception have their own descriptions; any other code reads "Error".
     ''' </summary>
     Public Shared ReadOnly Property GetSOStatusDescriptionFromCode(code As Integer) As String
         Get
             Select Case code
                 Case SmartOfficeError.Success
                     Return "Success"
-                Case 200
+                Case SmartOfficeError.PartialSuccess
                     Return "Partial Success"
-                Case 900
+                Case SmartOfficeError.Exception
                     Return "Exception"
                 Case Else
                     Return "Error"
