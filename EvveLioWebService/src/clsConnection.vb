@@ -1118,19 +1118,14 @@ Public NotInheritable Class clsConnection
 	''' Returns e.g. "00000008.00" for Access or "9.00.1399" for SQL
 	''' </summary>
 	Private Function FormatDBMSVersion() As String
-		Dim vers As String = DBMSVersion()
-
 		Dim chars() As Char = {"0"c}
 		' For example, "12.00.2000" gives "12.00", then "12." after trimming zeros, then "12"
 		' after trimming the dot. "9.00.1399" gives "9.00.", then "9.00".
 		' Leading zeros go first, so Access's "00000008.00" gives "8.00", then "8".
-		Dim fsv As String = Left(vers.TrimStart(chars), 5).Trim(chars)
+		Dim fsv As String = Left(DBMSVersion().TrimStart(chars), 5).Trim(chars)
 
 		chars = {"."c}
-		Dim tidyFsv As String = fsv.TrimEnd(chars)
-
-		' prepare display name
-		Return tidyFsv
+		Return fsv.TrimEnd(chars)
 	End Function
 
 	''' <summary>

@@ -75,8 +75,7 @@ Public NotInheritable Class clsForwardOnlyRecordset
     Public Function Rows() As IEnumerable(Of clsRecordsetRow)
         ' Every enumerator shares the one reader, so the rows can be walked only once. A second
         ' For Each resumes wherever the reader stopped.
-        Dim result = New clsRowsEnumerable(mDataReader, mDataTable)
-        Return result
+        Return New clsRowsEnumerable(mDataReader, mDataTable)
     End Function
 
     Public Function Columns() As IEnumerable(Of clsRecordsetColumn)
@@ -99,8 +98,7 @@ Public NotInheritable Class clsForwardOnlyRecordset
         End Sub
 
         Public Function GetEnumerator() As IEnumerator(Of clsRecordsetRow) Implements IEnumerable(Of clsRecordsetRow).GetEnumerator
-            Dim retval = New clsRowsEnumerator(mDataReader, mDataTable)
-            Return retval
+            Return New clsRowsEnumerator(mDataReader, mDataTable)
         End Function
 
 #Region "IEnumerable (non-generic)"

@@ -19,11 +19,7 @@ Public Class clsRisk
     Private mUnderwriter As clsUnderwriter
 
     Public Shared Function SqlByID(ByVal id As Integer) As String
-        Dim strSQL As String
-
-        strSQL = "SELECT * FROM Risk WHERE RiskID  = " & id
-
-        Return strSQL
+        Return "SELECT * FROM Risk WHERE RiskID  = " & id
 
     End Function
 

@@ -232,7 +232,7 @@ Public Class clsSmartOfficeClient
 
         Public Overrides ReadOnly Property ContactByEmail As Boolean
             Get
-                Return TextToBoolean(ForwardSlash(ClientPath) & mXml.SelectText("ContactByEmail", ""))
+                Return TextToBoolean(mXml.SelectText(ForwardSlash(ClientPath) & "ContactByEmail", ""))
             End Get
         End Property
 
@@ -268,7 +268,7 @@ Public Class clsSmartOfficeClient
 
         Public Overrides ReadOnly Property ContactBySms As Boolean
             Get
-                Return TextToBoolean(ForwardSlash(ClientPath) & mXml.SelectText("ContactBySms", ""))
+                Return TextToBoolean(mXml.SelectText(ForwardSlash(ClientPath) & "ContactBySms", ""))
             End Get
         End Property
 
@@ -361,8 +361,7 @@ Public Class clsSmartOfficeClient
                 Dim xmlContact = mXml.SelectElements(lstrPathContact)
                 ' The sequence is lazy. Every access, including Count and For Each, re-selects the
                 ' Contact elements and builds new wrappers.
-                Return xmlContact.Select(Function(contact) New With {contact, .pContact = New clsSOClientContactInner(Me, contact)}) _
-                        .Select(Function(item) CType(item.pContact, clsSOClientContact))
+                Return xmlContact.Select(Function(contact) New clsSOClientContactInner(Me, contact))
             End Get
         End Property
 
@@ -467,28 +466,24 @@ Public Class clsSmartOfficeClient
 
     Public ReadOnly Property VendorUniqueID As String
         Get
-            Dim lstrID = mXml.SelectText("SenderSystemInformation/VendorUniqueID", "")
-            Return lstrID
+            Return mXml.SelectText("SenderSystemInformation/VendorUniqueID", "")
         End Get
     End Property
     Public ReadOnly Property Username As String
         Get
-            Dim lstrUsername = mXml.SelectText("SenderSystemInformation/UserLoginId", "")
-            Return lstrUsername
+            Return mXml.SelectText("SenderSystemInformation/UserLoginId", "")
         End Get
     End Property
 
     Public ReadOnly Property UserPassword As String
         Get
-            Dim lstrPassword = mXml.SelectText("SenderSystemInformation/UserLoginPassword", "")
-            Return lstrPassword
+            Return mXml.SelectText("SenderSystemInformation/UserLoginPassword", "")
         End Get
     End Property
 
     Public ReadOnly Property ActionCode As String
         Get
-            Dim lstrActionCode = mXml.SelectText("EISSessionActionCode", "")
-            Return lstrActionCode
+            Return mXml.SelectText("EISSessionActionCode", "")
         End Get
     End Property
 
@@ -497,8 +492,7 @@ Public Class clsSmartOfficeClient
             Dim xmlClients = mXml.SelectElements("Messages/Message/EvveLio/client")
             ' Lazy as well. Each enumeration builds new wrappers, so per-wrapper state such as a
             ' generated Code does not carry over.
-            Return xmlClients.Select(Function(client) New With {client, .pClient = New clsSmartOfficeClientInner(Me, client)}) _
-                        .Select(Function(item) CType(item.pClient, clsSOClient))
+            Return xmlClients.Select(Function(client) New clsSmartOfficeClientInner(Me, client))
         End Get
     End Property
 
@@ -796,7 +790,7 @@ Public Class clsSmartOfficeClient
                                     With xmlResponseMessageBodyOther.DocumentElement.NewElement("Contact")
                                         .NewTextElement("ClientContactID", CStr(objClientContact.ContactID))
                                         .NewTextElement("SOContactID", clientContact.SOContactID)
-                                        .NewTextElement("Desc", If(lblnAdded = False, CStr("Individual Contact Updated"), CStr("Individual Contact Added")))
+                                        .NewTextElement("Desc", If(lblnAdded = False, "Individual Contact Updated", "Individual Contact Added"))
                                     End With
                                 Else
                                     With xmlResponseMessageBodyOther.DocumentElement.NewElement("Contact")

@@ -134,8 +134,7 @@ Public Class clsWBAddress
     ''' </summary>
     Public Function GetAddress2Or3() As String
 
-        Dim value As String = If(String.IsNullOrEmpty(Trim(mAddress2)), GetAddress3(), mAddress2)
-        Return value
+        Return If(String.IsNullOrEmpty(Trim(mAddress2)), GetAddress3(), mAddress2)
 
     End Function
 
@@ -145,8 +144,7 @@ Public Class clsWBAddress
     ''' </summary>
     Public Function GetAddress3OrBlank() As String
 
-        Dim value As String = If(String.IsNullOrEmpty(Trim(mAddress2)), "", GetAddress3())
-        Return value
+        Return If(String.IsNullOrEmpty(Trim(mAddress2)), "", GetAddress3())
 
     End Function
 

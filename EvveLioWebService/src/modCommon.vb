@@ -106,8 +106,6 @@ Public Module modCommon
 
         Dim value As Decimal
 
-        value = Nothing
-
         text = text.Replace(" ", "")
         text = text.Replace(",", "")
         text = text.Replace("$", "")
@@ -132,8 +130,7 @@ Public Module modCommon
     End Function
 
     Public Function NewMaybe(Of T)(ByVal value As T) As strMaybe(Of T)
-        Dim maybe As New strMaybe(Of T)(value)
-        Return maybe
+        Return New strMaybe(Of T)(value)
     End Function
 
     ''' <summary>
@@ -278,11 +275,7 @@ Public Module modCommon
 
         ' "%" must be encoded before spaces. Otherwise the "%" in each "%20" would be encoded
         ' again. For example, "a b%" gives "a%20b%25".
-        Dim text2 As String
-
-        text2 = Replace(text, "%", "%25")
-
-        Return Replace(text2, " ", "%20")
+        Return Replace(Replace(text, "%", "%25"), " ", "%20")
 
     End Function
 

@@ -54,8 +54,7 @@ Public Module modSecurity
         ' PCI-DSS requirements also dictate a minimum of 100,000 iterations.
 
         Dim pbkdf As New Rfc2898DeriveBytes(input, salt, ITERATIONS)
-        Dim result() As Byte = pbkdf.GetBytes(HASH_SIZE)
-        Return result
+        Return pbkdf.GetBytes(HASH_SIZE)
 
     End Function
 
