@@ -74,7 +74,6 @@ namespace EvveLioNowClientWebService
         {
             QueryResults results = new QueryResults();
             SqlConnection con = null;
-            string query = string.Empty;
 
             try
             {
@@ -85,8 +84,7 @@ namespace EvveLioNowClientWebService
                 // Create command
                 foreach (WebServiceParameterizedSql sql in nonQuery.Sqls)
                 {
-                    query = sql.Sql;
-                    var cmd1 = new SqlCommand(query, con);
+                    var cmd = new SqlCommand(sql.Sql, con);
 
                     foreach (ParameterInformation parameter in sql.Parameters)
                     {
@@ -94,11 +92,11 @@ namespace EvveLioNowClientWebService
                         sqlParameter.DbType = parameter.DBType;
                         sqlParameter.ParameterName = parameter.ParameterName;
                         sqlParameter.Value = CheckForNull(parameter.ParameterValue);
-                        cmd1.Parameters.Add(sqlParameter);
+                        cmd.Parameters.Add(sqlParameter);
                     }
 
                     
-                    cmd1.ExecuteNonQuery();
+                    cmd.ExecuteNonQuery();
                 }
             }
             catch (Exception e)
@@ -125,14 +123,9 @@ namespace EvveLioNowClientWebService
 
         #region CheckForNull
 
-        private object CheckForNull(object ParameterValue)
+        private object CheckForNull(object parameterValue)
         {
-            object retValue = ParameterValue;
-            if (retValue == null)
-            {
-                retValue = DBNull.Value;
-            }
-            return retValue;
+            return parameterValue ?? DBNull.Value;
         }
         #endregion
 

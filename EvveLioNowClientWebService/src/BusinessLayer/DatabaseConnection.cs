@@ -12,19 +12,18 @@ namespace EvveLioNowClientWebService.BusinessLayer
     {
         public static SqlConnection OpenDatabaseConnection(string DSNName)
         {
-            SqlConnection sqlConnection = new SqlConnection();
-            sqlConnection = new SqlConnection(ConnectToDatabase(DSNName));
+            SqlConnection sqlConnection = new SqlConnection(GetConnectionString(DSNName));
             sqlConnection.Open();
             return sqlConnection;
         }
 
-        private static string ConnectToDatabase(string DSNName)
+        private static string GetConnectionString(string DSNName)
         {
-            bool flag = false;
+            bool trustedConnection = false;
             var serverName = "";
             var dataBaseName = "";
             var fid = "";
-            var Password = "";
+            var password = "";
             var username = "";
 
             if (string.IsNullOrEmpty(DSNName))
@@ -32,63 +31,54 @@ namespace EvveLioNowClientWebService.BusinessLayer
                 throw new Exception("DSN name is empty");
             }
 
-            DbConnection connection;
-            DbProviderFactory factory;
+            string ledgerPath = GetLedgerPath(DSNName);
+            if (!File.Exists(ledgerPath))
             {
+                throw new Exception($"DSN doesn't exit in the path {ledgerPath}");
+            }
 
-                string LedgerPath = GetLedgerPath(DSNName);
-                if (!File.Exists(LedgerPath))
-                {
-                    throw new Exception($"DSN doesn't exit in the path {LedgerPath}");
-                }
-
-                string[] fileInformation = File.ReadAllLines(LedgerPath);
-                DSNFile file = PopulateDSNFile(fileInformation);
-                if (!file.DRIVER.StartsWith("SQL", StringComparison.InvariantCultureIgnoreCase))
-                {
-                    throw new Exception("Service doesn't connect to Access Databases");
-                }
-                serverName = file.SERVER;
+            string[] fileInformation = File.ReadAllLines(ledgerPath);
+            DSNFile file = PopulateDSNFile(fileInformation);
+            if (!file.DRIVER.StartsWith("SQL", StringComparison.InvariantCultureIgnoreCase))
+            {
+                throw new Exception("Service doesn't connect to Access Databases");
+            }
+            serverName = file.SERVER;
 
       //If the name is SSPI or Yes or True then trusted connection will be used instead of unamae and password
-                if (IsTrustedConnection(file.Trusted_Connection) || IsTrustedConnection(file.IntegratedSecurity))
-                {
-                    flag = true;
-                }
-
-
-                username = string.IsNullOrEmpty(file.UserID) ? file.UID : file.UserID;
-                username = string.IsNullOrEmpty(username) ? "sa" : username;
-
-                fid = string.IsNullOrEmpty(file.FID) ? file.EID : file.FID;
-                Password = string.IsNullOrEmpty(file.Password) ? file.PWD : file.Password;
-                var Password_processed = string.IsNullOrEmpty(fid) ? Password : LameDecrypt(fid, !string.IsNullOrEmpty(file.FID) ? CryptoMode.FID : CryptoMode.EID);
-                dataBaseName = file.Database;
-
-
-                factory = System.Data.SqlClient.SqlClientFactory.Instance;
-                connection = factory.CreateConnection();
-
-                DbConnectionStringBuilder builder = new DbConnectionStringBuilder();
-                builder = factory.CreateConnectionStringBuilder();
-
-                builder.Add("Address", serverName);
-                builder.Add("Database", dataBaseName);
-
-                if (flag)
-                {
-                    builder.Add("Trusted_Connection", "true");
-                }
-                else
-                {
-                    builder.Add("Trusted_Connection", "false");
-                    builder.Add("User ID", username);
-                    builder.Add("Password", Password_processed);
-                }
-
-                connection.ConnectionString = builder.ConnectionString;
-                return builder.ConnectionString;
+            if (IsTrustedConnection(file.Trusted_Connection) || IsTrustedConnection(file.IntegratedSecurity))
+            {
+                trustedConnection = true;
             }
+
+
+            username = string.IsNullOrEmpty(file.UserID) ? file.UID : file.UserID;
+            username = string.IsNullOrEmpty(username) ? "sa" : username;
+
+            fid = string.IsNullOrEmpty(file.FID) ? file.EID : file.FID;
+            password = string.IsNullOrEmpty(file.Password) ? file.PWD : file.Password;
+            var connectionPassword = string.IsNullOrEmpty(fid) ? password : LameDecrypt(fid, !string.IsNullOrEmpty(file.FID) ? CryptoMode.FID : CryptoMode.EID);
+            dataBaseName = file.Database;
+
+
+            DbProviderFactory factory = System.Data.SqlClient.SqlClientFactory.Instance;
+            DbConnectionStringBuilder builder = factory.CreateConnectionStringBuilder();
+
+            builder.Add("Address", serverName);
+            builder.Add("Database", dataBaseName);
+
+            if (trustedConnection)
+            {
+                builder.Add("Trusted_Connection", "true");
+            }
+            else
+            {
+                builder.Add("Trusted_Connection", "false");
+                builder.Add("User ID", username);
+                builder.Add("Password", connectionPassword);
+            }
+
+            return builder.ConnectionString;
         }
 
         #region GetLedgerPath
@@ -112,9 +102,9 @@ namespace EvveLioNowClientWebService.BusinessLayer
         private static DSNFile PopulateDSNFile(string[] FileInformation)
         {
             DSNFile dsnFile = new DSNFile();
-            foreach (string varietyTemp in FileInformation)
+            foreach (string line in FileInformation)
             {
-                string[] dataArray = varietyTemp.Split(new[] { '=' }, 2);
+                string[] dataArray = line.Split(new[] { '=' }, 2);
                 if (dataArray.Length == 1)
                 {
                     var prop = dsnFile.GetType().GetProperty("ODBC");
@@ -122,7 +112,7 @@ namespace EvveLioNowClientWebService.BusinessLayer
                 }
                 else
                 {
-                    PropertyInfo propertyInfo = dsnFile.GetType().GetProperty(dataArray[0].ToString(), BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
+                    PropertyInfo propertyInfo = dsnFile.GetType().GetProperty(dataArray[0], BindingFlags.Public | BindingFlags.Instance | BindingFlags.IgnoreCase);
                     if (propertyInfo != null)
                     {
                         propertyInfo.SetValue(dsnFile, Convert.ChangeType(dataArray[1], propertyInfo.PropertyType), null);
@@ -175,12 +165,12 @@ namespace EvveLioNowClientWebService.BusinessLayer
             }
             char character = '\0';
             string t = null;
-            int[] GetEncryptionArray = DatabaseConnection.GetEncryptionArray(cryptoMode);
+            int[] encryptionArray = GetEncryptionArray(cryptoMode);
             StringBuilder clear = new StringBuilder(0x10);
             for (int i = 0; i <= text.Length - 1; i += 2)
             {
                 t = text.Substring(i, 2);
-                character = Convert.ToChar((Convert.ToInt32(t) + GetEncryptionArray[(i / 2) % GetEncryptionArray.Length]));
+                character = Convert.ToChar((Convert.ToInt32(t) + encryptionArray[(i / 2) % encryptionArray.Length]));
                 clear = clear.Append(character);
             }
             return clear.ToString();
