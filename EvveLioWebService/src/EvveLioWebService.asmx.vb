@@ -32,7 +32,7 @@ Public Class EvveLioWebService
         Dim x As New clsXmlDocument
         With x
             With .NewElement("EvveLio")
-                .NewTextElement("WebServiceVersion", "4.2.14", , , True)
+                .NewTextElement("WebServiceVersion", WebServiceVersion, , , True)
             End With
         End With
 

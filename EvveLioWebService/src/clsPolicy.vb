@@ -17,7 +17,7 @@ Public Class clsPolicy
 
     Public Sub New(ByVal id As Integer)
 
-        Dim pol As clsRecordset
+        Dim rs As clsRecordset
 
         mIsNew = True
 
@@ -25,9 +25,9 @@ Public Class clsPolicy
         If id <= 0 Then Exit Sub
 
         mPolicyID = id
-        pol = OpenReadOnly(SqlByID(mPolicyID))
+        rs = OpenReadOnly(SqlByID(mPolicyID))
 
-        With pol
+        With rs
             mPolicyID = .IntegerField("PolicyID")
             mClassID = .IntegerField("ClassID")
             mUnderwriterID = .IntegerField("UnderwriterID")

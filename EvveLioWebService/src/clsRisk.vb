@@ -124,12 +124,12 @@ Public Class clsRisk
 
             ' Trimming first makes whitespace-only input become T/B/A as well. Passing Nothing
             ' throws, because Trim is called on it.
-            Dim strTmp As String = value.Trim
+            Dim trimmedValue As String = value.Trim
 
-            If String.IsNullOrEmpty(strTmp) Then strTmp = POLICY_NUMBER_TBA
+            If String.IsNullOrEmpty(trimmedValue) Then trimmedValue = POLICY_NUMBER_TBA
 
-            If mPolicyNumber <> strTmp Then
-                mPolicyNumber = strTmp
+            If mPolicyNumber <> trimmedValue Then
+                mPolicyNumber = trimmedValue
                 mIsDirty = True
             End If
         End Set
