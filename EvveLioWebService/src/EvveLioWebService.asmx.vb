@@ -875,7 +875,7 @@ Public Class EvveLioWebService
         clientID = GetClientIDFromExternalClientID(externalID, isClientFound)
         invoiceID = GetInvoiceIDFromClientIDAndInvNumber(clientID, mInvoiceReference, isClientFound)
 
-        deftRef = GetInvoiceReferenceFromClientIDAndInvNumber(clientID, invoiceID).ToString
+        deftRef = GetInvoiceReferenceFromClientIDAndInvNumber(clientID, invoiceID)
 
         xml.NewElement("OnlinePaymentResponse")
 
@@ -899,11 +899,11 @@ Public Class EvveLioWebService
             If mInvoiceReference.ToLower = "balanceoutstanding" Then
                 .NewTextElement("InvoiceValid", "All",, , True)
 
-                .NewTextElement("BalanceOutstanding", FormatNumber(GetBalanceFromClientIDAndInvoiceID(clientID, True, isClientFound, 0), 2, True).ToString,, , True)
+                .NewTextElement("BalanceOutstanding", FormatNumber(GetBalanceFromClientIDAndInvoiceID(clientID, True, isClientFound, 0), 2, True),, , True)
             Else
                 .NewTextElement("InvoiceValid", (invoiceID > 0).ToString,, , True)
 
-                .NewTextElement("BalanceOutstanding", FormatNumber(GetBalanceFromClientIDAndInvoiceID(clientID, False, isClientFound, invoiceID), 2, True).ToString,, , True)
+                .NewTextElement("BalanceOutstanding", FormatNumber(GetBalanceFromClientIDAndInvoiceID(clientID, False, isClientFound, invoiceID), 2, True),, , True)
             End If
         End With
 
