@@ -333,10 +333,7 @@ Public Class EvveLioWebService
     End Function
 
     Private Function HasString(Text As String, FindCharacter As String) As Boolean
-        Dim result As Integer = InStr(Text, FindCharacter)
-        If result > 0 Then Return True
-
-        Return False
+        Return InStr(Text, FindCharacter) > 0
     End Function
 
     Private Function GetDSN(LedgerID As String, Optional SmartOffice As Boolean = False) As String
@@ -409,9 +406,7 @@ Public Class EvveLioWebService
     End Function
 
     Private Function MissingClientRefX(clientRef As String) As Boolean
-        Dim result As Integer
-        result = InStr(clientRef, "X")
-        Return result <= 0
+        Return InStr(clientRef, "X") <= 0
     End Function
 
     Private Function UserValid(userCode As String, password As String, Optional isSmartOffice As Boolean = False) As Boolean

@@ -3,12 +3,12 @@ Public Module modDatabase
     Private mConnection As clsConnection
 
     Public Sub ConnectToDatabase(ByVal dsn As String)
-        Dim sConnectionString As String
+        Dim dsnPath As String
 
         ' Build the full path to our DSN.
-        sConnectionString = Slash(GetLedgersFolder) & dsn & ".dsn"
+        dsnPath = Slash(GetLedgersFolder) & dsn & ".dsn"
 
-        mConnection = New clsConnection(sConnectionString)
+        mConnection = New clsConnection(dsnPath)
     End Sub
 
     Public Function CanConnectToServer() As Boolean
